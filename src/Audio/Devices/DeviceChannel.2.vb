@@ -1,0 +1,2 @@
+Namespace Audio.Devices
+End Namespace

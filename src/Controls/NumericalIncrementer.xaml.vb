@@ -1,0 +1,4 @@
+Namespace Controls
+Partial Public Class NumericalIncrementer
+End Class
+End Namespace

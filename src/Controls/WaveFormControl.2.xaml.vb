@@ -1,0 +1,5 @@
+Namespace Controls
+Partial Public Class WaveFormControl
+
+End Class
+End Namespace

@@ -1,0 +1,12 @@
+Namespace Cues
+<Serializable>
+Public Enum CueStatus
+
+    Cued
+
+    Active
+
+    Standby
+
+End Enum
+End Namespace

@@ -1,0 +1,2 @@
+Namespace Cues
+End Namespace

@@ -1,0 +1,25 @@
+Namespace Cues
+<Serializable()> _
+Partial Public Class Stack : Inherits CueBase
+
+    Private Async Sub StopStackCueAsync(ByVal force As Boolean) Handles Me.StopCueEvent
+
+        ' The stack's own list is stopped first, then auto-follow runs, then the status returns to
+        ' Standby.
+        Await Me.CueList.StopAllCues(force)
+
+        Me.ProcessAutoFollow(Me, True)
+
+        Me.Status = CueStatus.Standby
+
+        ' Errors are swallowed so nothing escapes this Async Sub handler.
+        Try
+            My.Application.Show.Console.SendMessage("Stack Cue: " & Me.FullNumber & " tried to stop.", Nothing, True)
+        Catch
+        End Try
+
+
+    End Sub
+
+End Class
+End Namespace

@@ -2,8 +2,7 @@ Imports System.Collections.ObjectModel
 Imports Q2Q.Cues
 
 Namespace Collections
-    <Serializable>
-    Public Class CueList
+    Partial Public Class CueList
         Inherits ObservableCollection(Of CueBase)
 
         ''' <summary>
@@ -149,8 +148,8 @@ Namespace Collections
         ''' Uses exact type matches, so subclasses of Audio are not collected. Stacks are searched
         ''' recursively.
         ''' </summary>
-        Public Function GetAudioCues() As List(Of Audio)
-            Dim L As New List(Of Audio)
+        Public Function GetAudioCues() As List(Of Cues.Audio)
+            Dim L As New List(Of Cues.Audio)
             For Each x In Me.Items
                 If x.GetType Is GetType(Q2Q.Cues.Audio) Then
                     L.Add(x)
@@ -282,7 +281,7 @@ Namespace Collections
             Await Task.Run(Sub()
                                If Me.Count > 0 Then
                                    If UseFade = False Then
-                                       For Each a As Audio In Me.OfType(Of Audio)
+                                       For Each a As Cues.Audio In Me.OfType(Of Cues.Audio)
                                            If a.Player IsNot Nothing Then
                                                a.Player.Mute()
                                            End If
@@ -295,26 +294,6 @@ Namespace Collections
                            End Sub)
         End Function
 
-        ''' <summary>
-        ''' Stops everything, puts each cue in Standby and cues the first one. Failures are logged
-        ''' to the console rather than thrown.
-        ''' </summary>
-        Public Async Function Reset() As Task
-            Try
-                My.Application.Show.Console.SendMessage("Attempting to reset the show.", Nothing, True)
-                Await StopAllCues()
-                For Each cue As CueBase In Me
-                    cue.Standby()
-                Next
-                Threading.Thread.Sleep(0)
-                Me(0).Status = CueStatus.Cued
-            Catch ex As Exception
-                My.Application.Show.Console.SendMessage("The Cue List couldn't be reset.", ex, True)
-            End Try
-
-            Threading.Thread.Sleep(0)
-            If Not Me(0).Status = CueStatus.Standby Then Me(0).Status = CueStatus.Cued
-        End Function
 
     End Class
 End Namespace

@@ -34,7 +34,7 @@ Public Class ConsoleFeed : Implements INotifyPropertyChanged
     End Property
 
     'Actions
-    Public Sub SendMessage(message As String, Optional Timestamp As Boolean = True)
+    Public Sub SendMessage(message As String, Timestamp As Boolean)
         If Timestamp = True Then
             ' Date and time use the current culture's short formats, so log text differs by
             ' locale.
@@ -46,6 +46,16 @@ Public Class ConsoleFeed : Implements INotifyPropertyChanged
             Contents = message
 
         End If
+    End Sub
+
+    ''' <summary>
+    ''' The exception's text is added only when verbose debugging is on.
+    ''' </summary>
+    Public Sub SendMessage(message As String, Optional ex As Exception = Nothing, Optional Timestamp As Boolean = True)
+        If ex IsNot Nothing AndAlso My.Settings.DebugVerbose Then
+            message &= vbCrLf & vbTab & ex.ToString
+        End If
+        SendMessage(message, Timestamp)
     End Sub
 End Class
 End Namespace

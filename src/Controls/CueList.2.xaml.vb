@@ -4,16 +4,16 @@ Namespace Controls
 Partial Public Class CueList
 
   Private Async Sub LoadAudioFiles(sender As Object, e As ExecutedRoutedEventArgs)
-    If e.Parameter IsNot Nothing AndAlso e.Parameter.GetType Is GetType(Cues.Stack) Then
-      For Each cue In Await Cues.Audio.LoadMultipleFilesToCues(CType(e.Parameter, Cues.Stack).FullNumber)
-        CType(e.Parameter, Cues.Stack).CueList.AddCue(cue)
+    If e.Parameter IsNot Nothing AndAlso e.Parameter.GetType Is GetType(Q2Q.Cues.Stack) Then
+      For Each cue In Await Q2Q.Cues.Audio.LoadMultipleFilesToCues(CType(e.Parameter, Q2Q.Cues.Stack).FullNumber)
+        CType(e.Parameter, Q2Q.Cues.Stack).CueList.AddCue(cue)
       Next
     ElseIf e.Parameter IsNot Nothing AndAlso e.Parameter.GetType Is GetType(CueList) Then
-      For Each cue In Await Cues.Audio.LoadMultipleFilesToCues(CStr(CType(e.Parameter, CueList).ParentCueNumber))
+      For Each cue In Await Q2Q.Cues.Audio.LoadMultipleFilesToCues(CStr(CType(e.Parameter, CueList).ParentCueNumber))
         CType(e.Parameter, CueList).CueListing.AddCue(cue)
       Next
     Else
-      For Each cue In Await Cues.Audio.LoadMultipleFilesToCues(CStr(ParentCueNumber))
+      For Each cue In Await Q2Q.Cues.Audio.LoadMultipleFilesToCues(CStr(ParentCueNumber))
         CueListing.AddCue(cue)
       Next
     End If

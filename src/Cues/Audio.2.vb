@@ -4,7 +4,6 @@ Imports NAudio.Wave
 Imports System.Runtime.InteropServices
 
 Namespace Cues
-<Serializable()> _
 Partial Public Class Audio : Inherits CueBase
 
     Private Async Sub OnSelected() Handles Me.Selected
@@ -40,6 +39,15 @@ Partial Public Class Audio : Inherits CueBase
         Await Me.FindTotalTimeAsync()
         My.Application.Show.Console.SendMessage("Cue Audio File Loaded", Nothing, True)
 
+    End Sub
+
+    ''' <summary>
+    ''' Handles clauses are joined in the constructor, which deserialization skips: a loaded or
+    ''' pasted cue joins them here.
+    ''' </summary>
+    <System.Runtime.Serialization.OnDeserialized()>
+    Private Sub JoinHandlersOnDeserialized(context As System.Runtime.Serialization.StreamingContext)
+        AddHandler Me.Selected, AddressOf OnSelected
     End Sub
 
 End Class

@@ -12,7 +12,7 @@ Namespace Cues
 ''' one in Play, while the cached TotalTimeProperty is kept.
 ''' </summary>
 <Serializable()> _
-Public Class Audio : Inherits CueBase
+Partial Public Class Audio : Inherits CueBase
 
     <NonSerialized()>
     Public WithEvents Player As Global.Q2Q.Audio.Player = Nothing
@@ -271,6 +271,7 @@ Public Class Audio : Inherits CueBase
         Player = Nothing
         Status = CueStatus.Standby
         My.Application.Show.Console.SendMessage("Cue #" & Number & " is stopped.")
+        ProcessAutoFollow(Me, True)
     End Sub
 
     Private Sub Player_TimeUpdated(sender As Object, e As TimeUpdatedEventArgs) Handles Player.TimeUpdated
@@ -278,6 +279,10 @@ Public Class Audio : Inherits CueBase
     End Sub
 
     Public Sub New()
+    End Sub
+
+    Public Sub New(ByVal ParentCueNumber As String)
+        MyBase.New(ParentCueNumber)
     End Sub
 
     ''' <summary>
@@ -324,6 +329,7 @@ Public Class Audio : Inherits CueBase
 
         'Update this cue's status that it's now playing
         Status = CueStatus.Active
+        ProcessAutoStart(Me, True)
 
     End Sub
 
@@ -416,28 +422,8 @@ Public Class Audio : Inherits CueBase
     ''' fade limits use the chosen file.
     ''' </summary>
     Public Sub LoadFile()
-        Dim open As New Microsoft.Win32.OpenFileDialog
-        open.CheckFileExists = True
-        open.CheckPathExists = True
-        open.Filter = "All Audio Files|*.mp3;*.wav;*.aif;*.aiff;*.ogg;*.bwav;*.wma"
-        open.Title = "Select an audio file to add for this cue."
-        open.Multiselect = False
-        open.ShowDialog()
-        Dim opentext As String = open.FileName
-        If Not open.FileName Is Nothing AndAlso Not open.FileName = "" Then
-            FileName = open.FileName
-
-        End If
-        If FileName Is Nothing OrElse FileName = "" Then
-            MsgBox("You must add a valid audio file.", MsgBoxStyle.Exclamation)
-            My.Application.Show.Console.SendMessage("Audio Cue File Not Loaded Properly.")
-        Else
-            opentext = Nothing
-            Dim AudioFileOnDispose As New MediaFoundationReader(Me.FileName)
-            TotalTimeProperty = AudioFileOnDispose.TotalTime
-            AudioFileOnDispose.Dispose()
-            My.Application.Show.Console.SendMessage("Cue Audio File Loaded")
-        End If
+        ' OnSelected, in the newer half of this class, shows the dialog and reads the file's length.
+        RaiseSelected()
     End Sub
 
     ''' <summary>

@@ -12,5 +12,7 @@ Public Enum CueActions
 
     [Next]
 
+    AdvanceAtEnd
+
 End Enum
 End Namespace

@@ -159,5 +159,158 @@ Public MustInherit Class CueBase : Implements INotifyPropertyChanged, IComparer,
     End Property
 
 
+    Public Sub New()
+        Me.New("-1")
+    End Sub
+
+    ''' <summary>
+    ''' ParentCueNumber is the FullNumber of the stack that holds the cue; "-1" or "0" for a cue of
+    ''' the show's own list.
+    ''' </summary>
+    Public Sub New(ByVal ParentCueNumber As String)
+        ParentCueProperty = ParentCueNumber
+    End Sub
+
+    Private ParentCueProperty As String = "-1"
+    Public Property ParentCue As String
+        Get
+            Return ParentCueProperty
+        End Get
+        Set(ByVal value As String)
+            ParentCueProperty = value
+            RaisePropertyChanged("ParentCue")
+            RaisePropertyChanged("FullNumber")
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The cue's number within its parents, such as "2/1.5" for cue 1.5 in stack 2, so that cues of
+    ''' nested stacks stay apart. A top-level cue is known by its own number.
+    ''' </summary>
+    Public ReadOnly Property FullNumber As String
+        Get
+            If ParentCue Is Nothing OrElse ParentCue = "" OrElse ParentCue = "-1" OrElse ParentCue = "0" Then
+                Return Number.ToString
+            End If
+            Return ParentCue & "/" & Number.ToString
+        End Get
+    End Property
+
+    <NonSerialized()> Private IsSelectedProperty As Boolean = False
+    ''' <summary>
+    ''' Whether the cue is selected in its cue list view.
+    ''' </summary>
+    Public Property IsSelected As Boolean
+        Get
+            Return IsSelectedProperty
+        End Get
+        Set(ByVal value As Boolean)
+            IsSelectedProperty = value
+            RaisePropertyChanged("IsSelected")
+        End Set
+    End Property
+
+    Public ReadOnly Property IsActive As Boolean
+        Get
+            Return Status = CueStatus.Active
+        End Get
+    End Property
+
+    Private SoloStateProperty As Boolean = False
+    Public Property SoloState As Boolean
+        Get
+            Return SoloStateProperty
+        End Get
+        Set(ByVal value As Boolean)
+            SoloStateProperty = value
+            RaisePropertyChanged("SoloState")
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The post action that CueList.StartCue chains the next cue by. It is the cue's AfterAction
+    ''' under the name the newer code uses.
+    ''' </summary>
+    Public Property TransportAction As CueActions
+        Get
+            Return AfterActionProperty
+        End Get
+        Set(ByVal value As CueActions)
+            AfterActionProperty = value
+            RaisePropertyChanged("TransportAction")
+            RaisePropertyChanged("AfterAction")
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Raised when the next cue may start: at the end of a cue set to AdvanceAtEnd, and ActionDelay
+    ''' seconds after a cue set to Pause has started.
+    ''' </summary>
+    <NonSerialized()> Public Event StartTransportAction()
+    <NonSerialized()> Public Event Selected()
+    <NonSerialized()> Public Event StartCueEvent()
+    <NonSerialized()> Public Event StopCueEvent(ByVal force As Boolean)
+
+    ''' <summary>
+    ''' A derived cue cannot raise the base class events itself; these raise them for it.
+    ''' </summary>
+    Protected Sub RaiseSelected()
+        RaiseEvent Selected()
+    End Sub
+
+    Protected Sub RaiseStartCueEvent()
+        RaiseEvent StartCueEvent()
+    End Sub
+
+    Protected Sub RaiseStopCueEvent(ByVal force As Boolean)
+        RaiseEvent StopCueEvent(force)
+    End Sub
+
+    Private Sub RaiseStartTransportAction()
+        RaiseEvent StartTransportAction()
+    End Sub
+
+    ''' <summary>
+    ''' Runs the post action of a cue that has started. A Pause cue raises StartTransportAction
+    ''' ActionDelay seconds later. A cue that is no longer running (a transport cue acts at once)
+    ''' has ended too, so its end is processed.
+    ''' </summary>
+    Protected Sub ProcessAutoStart(ByVal cue As CueBase, ByVal IsRunning As Boolean)
+        If cue.TransportAction = CueActions.Pause Then
+            Task.Delay(TimeSpan.FromSeconds(Math.Max(cue.ActionDelay, 0))).ContinueWith(Sub(t) cue.RaiseStartTransportAction())
+        ElseIf Not IsRunning Then
+            ProcessAutoFollow(cue, True)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Runs the post action of a cue that has stopped: when it ended, a cue set to AdvanceAtEnd
+    ''' raises StartTransportAction.
+    ''' </summary>
+    Protected Sub ProcessAutoFollow(ByVal cue As CueBase, ByVal Ended As Boolean)
+        If Ended AndAlso cue.TransportAction = CueActions.AdvanceAtEnd Then
+            cue.RaiseStartTransportAction()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Swaps Standby and Cued. An Active cue is left alone.
+    ''' </summary>
+    Public Sub BumpStatus()
+        If Status = CueStatus.Standby Then
+            Status = CueStatus.Cued
+        ElseIf Status = CueStatus.Cued Then
+            Status = CueStatus.Standby
+        End If
+    End Sub
+
+    Public Shared Operator >(ByVal x As CueBase, ByVal y As CueBase) As Boolean
+        Return x.Number > y.Number
+    End Operator
+
+    Public Shared Operator <(ByVal x As CueBase, ByVal y As CueBase) As Boolean
+        Return x.Number < y.Number
+    End Operator
+
 End Class
 End Namespace

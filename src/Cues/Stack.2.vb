@@ -1,5 +1,4 @@
 Namespace Cues
-<Serializable()> _
 Partial Public Class Stack : Inherits CueBase
 
     Private Async Sub StopStackCueAsync(ByVal force As Boolean) Handles Me.StopCueEvent
@@ -19,6 +18,19 @@ Partial Public Class Stack : Inherits CueBase
         End Try
 
 
+    End Sub
+
+    ''' <summary>
+    ''' Handles clauses are joined in the constructor, which deserialization skips: a loaded or
+    ''' pasted cue joins them here.
+    ''' </summary>
+    <System.Runtime.Serialization.OnDeserialized()>
+    Private Sub JoinHandlersOnDeserialized(context As System.Runtime.Serialization.StreamingContext)
+        AddHandler Me.StopCueEvent, AddressOf StopStackCueAsync
+        AddHandler Me.PropertyChanged, AddressOf CheckCueChanges
+        For Each c In CueList
+            AddHandler c.PropertyChanged, AddressOf ACueChanged
+        Next
     End Sub
 
 End Class

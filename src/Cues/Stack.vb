@@ -6,7 +6,7 @@ Namespace Cues
     ''' A cue that holds an ordered list of sub-cues and plays them as a group.
     ''' </summary>
     <Serializable()>
-    Public Class Stack
+    Partial Public Class Stack
         Inherits CueBase
 
         Public Overrides Sub Standby()
@@ -29,6 +29,7 @@ Namespace Cues
             End If
 
             My.Application.Show.Console.SendMessage("Stack Cue: " & FullNumber & " tried to play.", , True)
+            ProcessAutoStart(Me, True)
         End Sub
 
         Public Sub Pause()
@@ -157,18 +158,11 @@ Namespace Cues
         End Sub
 
         ''' <summary>
-        ''' Async Sub: callers cannot await this. CueStopped and Standby are set only after every
-        ''' sub-cue has stopped.
+        ''' Returns at once: StopStackCueAsync sets Standby only after every sub-cue has stopped.
         ''' </summary>
-        Public Overrides Async Sub [Stop](Optional ByVal UseFade As Boolean = True)
-            Await CueList.StopAllCues(UseFade)
-            RaiseCueStopped(Me, True)
-            Status = CueStatus.Standby
-            Try
-                My.Application.Show.Console.SendMessage("Stack Cue: " & FullNumber & " tried to stop.", , True)
-            Catch
-            End Try
-
+        Public Overrides Sub [Stop](Optional ByVal UseFade As Boolean = True)
+            ' StopStackCueAsync, in the newer half of this class, stops the sub-cues.
+            RaiseStopCueEvent(UseFade)
         End Sub
     End Class
 End Namespace

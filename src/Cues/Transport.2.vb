@@ -6,7 +6,6 @@ Namespace Cues
 ''' <summary>
 ''' Transport Cue, controls another cue by a range of commands.
 ''' </summary>
-<Serializable()> _
 Partial Public Class Transport : Inherits CueBase
 
     ''' <summary>
@@ -118,6 +117,15 @@ Partial Public Class Transport : Inherits CueBase
         ' targets bypass these two steps.
         Me.Status = CueStatus.Standby
         Me.ProcessAutoStart(Me, False)
+    End Sub
+
+    ''' <summary>
+    ''' Handles clauses are joined in the constructor, which deserialization skips: a loaded or
+    ''' pasted cue joins them here.
+    ''' </summary>
+    <System.Runtime.Serialization.OnDeserialized()>
+    Private Sub JoinHandlersOnDeserialized(context As System.Runtime.Serialization.StreamingContext)
+        AddHandler Me.StartCueEvent, AddressOf take
     End Sub
 
 End Class

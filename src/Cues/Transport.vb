@@ -1,6 +1,6 @@
 Namespace Cues
 <Serializable()> _
-Public Class Transport : Inherits CueBase
+Partial Public Class Transport : Inherits CueBase
 
     Private ActionProperty As TransportActions = My.Settings.DefaultTransportCueAction
 
@@ -59,23 +59,72 @@ Public Class Transport : Inherits CueBase
         Return "Transport Cue"
     End Function
 
-    Public Overrides Sub Start()
+    Public Sub New()
+    End Sub
 
-        If Action = TransportActions.StopAllActiveCues Then
-            My.Application.Show.Console.SendMessage("Transport Cue #" & Number & " is trying to stop all active cues.")
-            My.Application.Show.StopAllCues()
-        ElseIf Action = TransportActions.StopSpecificCue AndAlso TargetCue > 0 Then
-            Try
-                My.Application.Show.Console.SendMessage("Transport Cue #" & Number & " is trying to stop the Cue #" & TargetCue)
-                My.Application.Show.StopCueByNumber(TargetCue)
-                ' This logs success whenever StopCueByNumber returns without throwing.
-                My.Application.Show.Console.SendMessage("Transport Cue #" & Number & " stopped the Cue #" & TargetCue)
-            Catch
-                My.Application.Show.Console.SendMessage("Transport Cue #" & Number & " could not stop the cue #" & TargetCue)
-            End Try
-        End If
-        ' A transport cue acts instantly, so it always returns to Standby after running.
-        Status = CueStatus.Standby
+    Public Sub New(ByVal ParentCueNumber As String)
+        MyBase.New(ParentCueNumber)
+    End Sub
+
+    Private PanDurationProperty As Double = My.Settings.DefaultTransportAutoPanDuration
+    ''' <summary>
+    ''' Seconds an AutoPan action takes to move the target cue's pan to TargetPan.
+    ''' </summary>
+    Public Property PanDuration As Double
+        Get
+            Return PanDurationProperty
+        End Get
+        Set(ByVal value As Double)
+            PanDurationProperty = value
+            RaisePropertyChanged("PanDuration")
+        End Set
+    End Property
+
+    Private TargetPanProperty As Single = 0
+    ''' <summary>
+    ''' The pan, from -1 to 1, that an AutoPan action moves the target cue to.
+    ''' </summary>
+    Public Property TargetPan As Single
+        Get
+            Return TargetPanProperty
+        End Get
+        Set(ByVal value As Single)
+            TargetPanProperty = value
+            RaisePropertyChanged("TargetPan")
+        End Set
+    End Property
+
+    Private FadeDurationProperty As Double = My.Settings.DefaultTransportAutoFadeDuration
+    ''' <summary>
+    ''' Seconds an AutoFade action takes to move the target cue's volume to TargetFade.
+    ''' </summary>
+    Public Property FadeDuration As Double
+        Get
+            Return FadeDurationProperty
+        End Get
+        Set(ByVal value As Double)
+            FadeDurationProperty = value
+            RaisePropertyChanged("FadeDuration")
+        End Set
+    End Property
+
+    Private TargetFadeProperty As Single = 0
+    ''' <summary>
+    ''' The volume that an AutoFade action moves the target cue to.
+    ''' </summary>
+    Public Property TargetFade As Single
+        Get
+            Return TargetFadeProperty
+        End Get
+        Set(ByVal value As Single)
+            TargetFadeProperty = value
+            RaisePropertyChanged("TargetFade")
+        End Set
+    End Property
+
+    Public Overrides Sub Start()
+        ' The action runs in take, in the newer half of this class.
+        RaiseStartCueEvent()
     End Sub
 
     Public Overrides Sub Standby()

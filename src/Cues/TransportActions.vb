@@ -9,5 +9,13 @@ Public Enum TransportActions
 
     StopAllActiveCues
 
+    StartCue
+
+    BumpCueStatus
+
+    AutoPan
+
+    AutoFade
+
 End Enum
 End Namespace

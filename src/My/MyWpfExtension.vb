@@ -141,4 +141,16 @@ Namespace My
     End Module
 End Namespace
 
+Partial Class Application
+    ''' <summary>
+    ''' Returns information about the application's assembly: its title, version, copyright and the
+    ''' directory it runs from.
+    ''' </summary>
+    Friend ReadOnly Property Info() As Global.Microsoft.VisualBasic.ApplicationServices.AssemblyInfo
+        Get
+            Return New Global.Microsoft.VisualBasic.ApplicationServices.AssemblyInfo(Global.System.Reflection.Assembly.GetExecutingAssembly())
+        End Get
+    End Property
+End Class
+
 #End If

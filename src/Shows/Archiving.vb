@@ -66,7 +66,7 @@ Public Class Archiving
                         End If
                     Next
                 End If
-                For Each c As Audio In My.Application.Show.ShowFile.CueList.GetAudioCues
+                For Each c As Cues.Audio In My.Application.Show.ShowFile.CueList.GetAudioCues
                     ' A cue counts as already packed when any part's unescaped name contains its
                     ' FileName.
                     If pack.GetParts.Where(Function(p) Uri.UnescapeDataString(p.Uri.OriginalString).Replace("/", "\").Contains(c.FileName))?.Count < 1 Then
@@ -101,7 +101,7 @@ Public Class Archiving
                                     'Add the newly located audio file to the package.
                                     CreateAudioFilePart(pack, update.FileName)
                                     'update the cuelist so that the audio cues point at the new audio file.
-                                    For Each c As Audio In My.Application.Show.ShowFile.CueList.OfType(Of Audio).Where(Function(cue) cue.FileName = file)
+                                    For Each c As Cues.Audio In My.Application.Show.ShowFile.CueList.OfType(Of Cues.Audio).Where(Function(cue) cue.FileName = file)
                                         ' Every cue that used the old path is re-pointed, not just
                                         ' the first.
                                         c.FileName = update.FileName
@@ -190,7 +190,7 @@ Public Class Archiving
     Public Shared Function RefreshAudioFiles() As Integer
         Dim filesUpdated As Integer = 0
         Dim pack As ZipPackage = GetCurrentShowPack()
-        Dim missing As New List(Of Audio)
+        Dim missing As New List(Of Cues.Audio)
         For Each cue In My.Application.Show.ShowFile.CueList.GetAudioCues.Where(Function(c) c.FileName <> "")
             Dim uri = GetAudioUri(cue.FileName)
             If Not pack.PartExists(uri) Then
@@ -199,7 +199,7 @@ Public Class Archiving
         Next
         If missing.Count > 0 Then
             If MsgBox($"There {If(missing.Count = 1, $"was {missing.Count} audio file", $"were {missing.Count} audio files ")} that could not be found in the archive. Do you want to locate {If(missing.Count = 1, "it", "them")} now?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
-                For Each c As Audio In missing
+                For Each c As Cues.Audio In missing
                     Dim update As New Microsoft.Win32.OpenFileDialog
                     update.CheckFileExists = True
                     update.CheckPathExists = True

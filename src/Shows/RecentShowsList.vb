@@ -10,6 +10,16 @@ Namespace Shows
         Public Property Project4 As String = ""
 
         ''' <summary>
+        ''' The recent show paths, newest first, without the empty slots.
+        ''' </summary>
+        <Xml.Serialization.XmlIgnore()>
+        Public ReadOnly Property Items As List(Of String)
+            Get
+                Return New List(Of String)({Project1, Project2, Project3, Project4}).Where(Function(p) p <> "").ToList
+            End Get
+        End Property
+
+        ''' <summary>
         ''' Moves PL to the front, keeping at most four distinct entries. A path already in slot 4
         ''' falls through to the full shift, which overwrites its old slot, so it is not listed
         ''' twice. A new path pushes slot 4 out.

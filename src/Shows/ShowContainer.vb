@@ -2,7 +2,7 @@ Imports Q2Q.Cues
 Imports Q2Q.Console
 
 Namespace Shows
-    Public Class ShowContainer
+    Partial Public Class ShowContainer
         Implements ComponentModel.INotifyPropertyChanged
 
         Public Event PropertyChanged(sender As Object, e As ComponentModel.PropertyChangedEventArgs) Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
@@ -24,6 +24,7 @@ Namespace Shows
                 Return ShowFileProperty
             End Get
             Set(value As ShowFile)
+                ClosePack()
                 ShowFileProperty = value
                 ' The name raised must match the property name, or bound UI does not refresh.
                 RaisePropertyChanged(ShowFileStatic)

@@ -91,5 +91,69 @@ Namespace Shows
     End Function
 
 
+    ''' <summary>
+    ''' What the load does to each cue, and to the cues inside a stack: its changes mark the show
+    ''' unsaved and it starts in Standby. fileName is the show file the cue was read from.
+    ''' </summary>
+    Public Shared Sub PrepCue(cue As CueBase, show As ShowFile, fileName As String)
+      AddHandler cue.PropertyChanged, AddressOf show.ACueIsChanged
+      cue.Status = CueStatus.Standby
+      If TypeOf cue Is Stack Then
+        For Each subCue In CType(cue, Stack).CueList
+          PrepCue(subCue, show, fileName)
+        Next
+      End If
+    End Sub
+
+    ''' <summary>
+    ''' The playing audio cues, stacks' included, for the mixer view. A cue's status change raises
+    ''' PropertyChanged for this list through ACueIsChanged.
+    ''' </summary>
+    Public ReadOnly Property ActiveCues As ObjectModel.ObservableCollection(Of Cues.Audio)
+      Get
+        Return New ObjectModel.ObservableCollection(Of Cues.Audio)(CueList.GetAudioCues.Where(Function(c) c.IsActive))
+      End Get
+    End Property
+
+    ''' <summary>
+    ''' An archive show is one whose file is a .q2qx package holding the show file and its audio.
+    ''' </summary>
+    Public ReadOnly Property IsArchive As Boolean
+      Get
+        Return Name.EndsWith(".q2qx", StringComparison.OrdinalIgnoreCase)
+      End Get
+    End Property
+
+    ''' <summary>
+    ''' Audio is read from the show's package when the show is an archive.
+    ''' </summary>
+    Public ReadOnly Property IsPackage As Boolean
+      Get
+        Return IsArchive
+      End Get
+    End Property
+
+    ''' <summary>
+    ''' Writes an archive show into its archive: the show is serialized beside it under its name
+    ''' less the trailing "x" plus ".temp", where Archiving reads it, and Archiving packs it with
+    ''' the audio it uses.
+    ''' </summary>
+    Public Sub Consolidate()
+      Dim tempFile As String = Path & "\" & Name.Remove(Name.Length - 1) & ".temp"
+      IsSaved = True
+      Try
+        Using fs As New FileStream(tempFile, FileMode.Create)
+          Dim formatter As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
+          formatter.Serialize(fs, Me)
+        End Using
+        IsSaved = Archiving.CreateOrUpdateArchive(Path & "\" & Name).SaveResult
+      Catch ex As Exception
+        IsSaved = False
+        My.Application.Show.Console.SendMessage("An error occurred when saving the show archive.", ex, True)
+      Finally
+        If File.Exists(tempFile) Then File.Delete(tempFile)
+      End Try
+    End Sub
+
   End Class
 End Namespace

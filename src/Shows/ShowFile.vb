@@ -1,13 +1,12 @@
 Imports System.ComponentModel
 Imports Q2Q.Cues
 Namespace Shows
-<Serializable()>
-Public Class ShowFile
+Partial Public Class ShowFile
     Implements INotifyPropertyChanged
 
     Private CueListStatic As String = "CueList"
 #Region "Properties"
-    Private CueListProperty As New SortedSet(Of CueBase)
+    Private CueListProperty As New Collections.CueList
     Private IsSavedProperty As Boolean = False
     Private _Path As String = ""
     Private _Name As String = "Untitled Project"
@@ -25,15 +24,17 @@ Public Class ShowFile
     Public Sub ACueIsChanged(sender As Object, e As PropertyChangedEventArgs)
         If Not e.PropertyName = "Status" And Not e.PropertyName = "CurrentTime" Then
             IsSaved = False
+        ElseIf e.PropertyName = "Status" Then
+            RaisePropertyChanged("ActiveCues")
         End If
     End Sub
 #Region "Accessor"
 #Region "Cue Storage Related"
-    Public Property CueList As SortedSet(Of CueBase)
+    Public Property CueList As Collections.CueList
         Get
             Return CueListProperty
         End Get
-        Set(value As SortedSet(Of CueBase))
+        Set(value As Collections.CueList)
             CueListProperty = value
             RaisePropertyChanged(CueListStatic)
             IsSaved = False
@@ -168,83 +169,14 @@ Public Class ShowFile
 #End Region
 #Region "Load/Save/SaveAs"
     ''' <summary>
-    ''' Loads a show file from a path string.
+    ''' Saves the show file to the current location. An archive show is written into its archive.
+    ''' AddToRecentProjects False leaves the recent shows list as it is.
     ''' </summary>
-    ''' <param name="file">The show file or .mxr.</param>
-    ''' <returns>The show file from the .mxr determined by the path.</returns>
-    Public Shared Function Load(file As String) As ShowFile
-        'See if the current show is unsaved.
-        If Not My.Application.Show.ShowFile.IsSaved Then
-            If My.Application.Show.ShowFile.CueList.Count > 0 Then
-                If MsgBox("The current show has not been saved. Are you sure you want to continue?",
-                              MsgBoxStyle.YesNo) = MsgBoxResult.No Then
-                    My.Application.Show.Console.SendMessage("The user canceled the loading of a project file.", True)
-                    Return Nothing
-                End If
-            End If
+    Public Sub Save(Optional ByVal AddToRecentProjects As Boolean = True)
+        If IsArchive Then
+            Consolidate()
+            Exit Sub
         End If
-
-        Try
-            Dim SSstream2 As New IO.FileStream(file, IO.FileMode.Open)
-            Dim bf2 As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
-            Dim ShowFiletemp As ShowFile = bf2.Deserialize(SSstream2)
-            SSstream2.Close()
-            If My.Settings.RecentProjects Is Nothing Then
-                My.Settings.RecentProjects = New Shows.RecentShowsList
-            End If
-            My.Settings.RecentProjects.AddProject(ShowFiletemp.Path & "\" & ShowFiletemp.Name)
-            My.Settings.Save()
-            'Want to add the properties changed event handler that most recently was applied to the cues. Good way to reattach all of it.
-            For Each aCue In ShowFiletemp.CueList
-                AddHandler aCue.PropertyChanged, AddressOf ShowFiletemp.ACueIsChanged
-                aCue.Status = CueStatus.Standby
-            Next
-            ShowFiletemp.CueList.Min.Status = CueStatus.Ready
-            ShowFiletemp.WakeDrives()
-            Return ShowFiletemp
-        Catch ex As Exception
-            My.Application.Show.Console.SendMessage("There was a problem loading a show file.", True)
-            MsgBox("There was an error opening this file. Please try again. If the problem persists you may have a corrupt project file.")
-            Return Nothing
-        End Try
-    End Function
-    ''' <summary>
-    ''' Allows the user to select the show file on the system. Then imports that file.
-    ''' </summary>
-    Public Shared Function Load() As ShowFile
-        'See if the current show is unsaved.
-        If Not My.Application.Show.ShowFile.IsSaved Then
-            If My.Application.Show.ShowFile.CueList.Count > 0 Then
-                If MsgBox("The current show has not been saved. Are you sure you want to continue?",
-                              MsgBoxStyle.YesNo) = MsgBoxResult.No Then
-                    My.Application.Show.Console.SendMessage("The user canceled the loading of a project file.", True)
-                    Return Nothing
-                End If
-            End If
-        End If
-        Dim ofd As New Microsoft.Win32.OpenFileDialog
-        ofd.Multiselect = False
-        ofd.Title = "Select a Mixr Project to Open"
-        ofd.DefaultExt = ".mxr"
-        ofd.Filter = "Cue2Q Projects (.q2q)|*.q2q"
-        ofd.ShowDialog()
-
-        If ofd.FileName = "" Then
-            Return Nothing
-        End If
-
-        If Not ofd.FileName.EndsWith(".q2q") Then
-            My.Application.Show.Console.SendMessage("An invalid show file was selected. Please select a q2q file to open.", True)
-            MsgBox("Please select a valid project file to open.", MsgBoxStyle.Critical)
-            Return Nothing
-        End If
-        Return Load(ofd.FileName)
-    End Function
-
-    ''' <summary>
-    ''' Saves the show file to the current location.
-    ''' </summary>
-    Public Sub Save()
         'check if it has already been saved at an explicit location
         If Not Path = "" Then
             If IO.Directory.Exists(Path) Then
@@ -287,11 +219,13 @@ Public Class ShowFile
                             My.Application.Show.Console.SendMessage("An error occurred when saving the show file." & vbNewLine & vbTab & ex.Message, True)
                             Exit Sub
                         End Try
-                        If My.Settings.RecentProjects Is Nothing Then
-                            My.Settings.RecentProjects = New Shows.RecentShowsList
+                        If AddToRecentProjects Then
+                            If My.Settings.RecentProjects Is Nothing Then
+                                My.Settings.RecentProjects = New Shows.RecentShowsList
+                            End If
+                            My.Settings.RecentProjects.AddProject(Path & "\" & Name)
+                            My.Settings.Save()
                         End If
-                        My.Settings.RecentProjects.AddProject(Path & "\" & Name)
-                        My.Settings.Save()
                         My.Application.Show.Console.SendMessage("The show file was saved.", True)
                     End If
                     Exit Sub

@@ -171,7 +171,7 @@ Public Class ApplicationSettings
         My.Application.Resources.MergedDictionaries.RemoveAt(2)
 
         'Force client update of UI
-        Controls.CueList.ForceVisualUpdate(CType(My.Application.MainWindow, DesignWindow).Cues.CueListing)
+        Q2Q.Controls.CueList.ForceVisualUpdate(CType(My.Application.MainWindow, DesignWindow).Cues.CueListing)
 
         Me.Close()
     End Sub

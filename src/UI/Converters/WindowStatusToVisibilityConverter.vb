@@ -15,22 +15,22 @@ Public Class WindowStatusToVisibilityConverter
             Dim status As WindowState = CType(value, WindowState)
             If CInt(parameter) = 1 Then
                 If status = WindowState.Maximized Then
-                    Return Windows.Visibility.Visible
+                    Return System.Windows.Visibility.Visible
                 Else
-                    Return Windows.Visibility.Collapsed
+                    Return System.Windows.Visibility.Collapsed
                 End If
 
             ElseIf CInt(parameter) = 2 Then
                 If status = WindowState.Maximized Then
-                    Return Windows.Visibility.Collapsed
+                    Return System.Windows.Visibility.Collapsed
                 Else
-                    Return Windows.Visibility.Visible
+                    Return System.Windows.Visibility.Visible
                 End If
             End If
-            Return Windows.Visibility.Visible
+            Return System.Windows.Visibility.Visible
 
         Catch
-            Return Windows.Visibility.Visible
+            Return System.Windows.Visibility.Visible
 
         End Try
     End Function

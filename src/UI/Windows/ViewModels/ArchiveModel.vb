@@ -232,7 +232,7 @@ Public Class ArchiveModel
 
                 ' Runs for new and existing archives alike and adds each cue's audio that is not
                 ' yet archived.
-                For Each cue As Audio In From c As Cues.CueBase In My.Application.Show.ShowFile.CueList
+                For Each cue As Cues.Audio In From c As Cues.CueBase In My.Application.Show.ShowFile.CueList
                                             Where c.GetType Is GetType(Cues.Audio)
                                             Select c
 

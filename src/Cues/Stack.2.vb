@@ -28,9 +28,6 @@ Partial Public Class Stack : Inherits CueBase
     Private Sub JoinHandlersOnDeserialized(context As System.Runtime.Serialization.StreamingContext)
         AddHandler Me.StopCueEvent, AddressOf StopStackCueAsync
         AddHandler Me.PropertyChanged, AddressOf CheckCueChanges
-        For Each c In CueList
-            AddHandler c.PropertyChanged, AddressOf ACueChanged
-        Next
     End Sub
 
 End Class

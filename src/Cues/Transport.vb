@@ -59,9 +59,6 @@ Partial Public Class Transport : Inherits CueBase
         Return "Transport Cue"
     End Function
 
-    Public Sub New()
-    End Sub
-
     Public Sub New(ByVal ParentCueNumber As String)
         MyBase.New(ParentCueNumber)
     End Sub

@@ -1,0 +1,71 @@
+Imports System.Collections.Concurrent
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports Q2Q.Server
+Imports Xunit
+
+Public Class RemoteServerTests
+
+    Private Shared Function FreePort() As Integer
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Return port
+    End Function
+
+    Private Shared Sub Send(port As Integer, text As String)
+        Using client As New TcpClient("localhost", port)
+            Dim writer As New StreamWriter(client.GetStream())
+            writer.Write(text)
+            writer.Flush()
+        End Using
+    End Sub
+
+    Private Shared Function NextCommand(commands As BlockingCollection(Of String)) As String
+        Dim command As String = Nothing
+        Assert.True(commands.TryTake(command, 5000), "no command arrived")
+        Return command
+    End Function
+
+    <Fact>
+    Public Sub EachLineRaisesItsCommandAndValue()
+        Dim server As New RemoteServer
+        Dim commands As New BlockingCollection(Of String)
+        AddHandler server.SendCommand, Sub(command, optionValue) commands.Add(command & "|" & optionValue)
+        Dim port As Integer = FreePort()
+        server.StartServr(port)
+        Try
+            Send(port, "BumpCueStatus 12" & vbCrLf & "Go" & vbLf)
+            Assert.Equal("BumpCueStatus|12", NextCommand(commands))
+            Assert.Equal("Go|", NextCommand(commands))
+        Finally
+            server.StopServr()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ServerOutlivesItsClientsAndListensAgainAfterStop()
+        Dim server As New RemoteServer
+        Dim commands As New BlockingCollection(Of String)
+        AddHandler server.SendCommand, Sub(command, optionValue) commands.Add(command)
+        Dim port As Integer = FreePort()
+        server.StartServr(port)
+        Try
+            Send(port, "StopAllCues" & vbLf)
+            Assert.Equal("StopAllCues", NextCommand(commands))
+            ' The first client has gone; a second one is still served.
+            Send(port, "ClearCues" & vbLf)
+            Assert.Equal("ClearCues", NextCommand(commands))
+            server.StopServr()
+            Assert.Throws(Of SocketException)(Sub() Send(port, "Go" & vbLf))
+            server.StartServr(port)
+            Send(port, "Go" & vbLf)
+            Assert.Equal("Go", NextCommand(commands))
+        Finally
+            server.StopServr()
+        End Try
+    End Sub
+
+End Class

@@ -250,7 +250,7 @@ Public Class LoopingAudioFileReader
         Else
             ReaderType = AudioFileReaders.MediaFoundation
             ' fall back to media foundation reader, see if that can play it
-            readerStream = New LoopingMediaFoundationReader(fileName, Nothing)
+            readerStream = New LoopingMediaFoundationReader(fileName)
             AddHandler DirectCast(readerStream, LoopingMediaFoundationReader).DoRead, AddressOf PropogateDoRead
         End If
     End Sub

@@ -24,6 +24,8 @@ Public Class SilenceWaveProvider
     End Function
 
     Private DefaultSampleRate As Int32 = 44100
+    Private DefaultBitsPerSample As Int32 = 32
+    Private GivenWaveFormat As WaveFormat = Nothing
     Private IsStopped As Boolean = False
 
     Public Sub New()
@@ -34,10 +36,23 @@ Public Class SilenceWaveProvider
         DefaultSampleRate = SampleRate
     End Sub
 
+    Public Sub New(SampleRate As Integer, BitsPerSample As Integer)
+        DefaultSampleRate = SampleRate
+        DefaultBitsPerSample = BitsPerSample
+    End Sub
+
+    ''' <summary>
+    ''' Silence in the given format, channel count included.
+    ''' </summary>
+    Public Sub New(Format As WaveFormat)
+        GivenWaveFormat = Format
+    End Sub
+
     Public ReadOnly Property WaveFormat As WaveFormat Implements IWaveProvider.WaveFormat
         Get
-            ' Mono 32-bit at the given rate, 44100 by default.
-            Return New WaveFormat(DefaultSampleRate, 32, 1)
+            ' The given format, else mono at the given rate and bits, 44100 and 32 by default.
+            If GivenWaveFormat IsNot Nothing Then Return GivenWaveFormat
+            Return New WaveFormat(DefaultSampleRate, DefaultBitsPerSample, 1)
         End Get
     End Property
 

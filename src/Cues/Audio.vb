@@ -15,7 +15,7 @@ Namespace Cues
 Partial Public Class Audio : Inherits CueBase
 
     <NonSerialized()>
-    Public WithEvents Player As Global.Q2Q.Audio.Player = Nothing
+    Public WithEvents Player As Global.Q2Q.Audio.Players.PlayerBase = Nothing
 
     Private FileNameProperty As String
     ''' <summary>
@@ -310,7 +310,14 @@ Partial Public Class Audio : Inherits CueBase
         If Player Is Nothing Then
             ' A new player gets all stored settings. An existing one only gets the path below,
             ' because the property setters already pushed every other change to it.
-            Player = New Global.Q2Q.Audio.Player(Me.FileName)
+            Select Case My.Settings.PlayerType
+                Case Global.Q2Q.Audio.Players.PlayerTypes.Wasapi
+                    Player = New Global.Q2Q.Audio.Players.WasapiPlayer(Me.FileName)
+                Case Global.Q2Q.Audio.Players.PlayerTypes.Asio
+                    Player = New Global.Q2Q.Audio.Players.AsioPlayer(Me.FileName)
+                Case Else
+                    Player = New Global.Q2Q.Audio.Players.WavePlayer(Me.FileName)
+            End Select
             Player.FadeInDuration = Me.FadeInDuration
             Player.FadeOutDuration = Me.FadeOutDuration
             Player.TargetVolume = Volume
@@ -394,7 +401,7 @@ Partial Public Class Audio : Inherits CueBase
         Try
             ' Player may already be Nothing if PlaybackStopped ran during the delay.
             If Not Player Is Nothing Then
-                Player.FakeStop()
+                Player.Stop(False)
             End If
         Catch
         End Try

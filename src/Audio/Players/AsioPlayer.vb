@@ -156,9 +156,6 @@ Public Class AsioPlayer
 
 #Region " Events "
 
-    Public Event PlaybackStopped(ByVal sender As Object, ByVal e As RoutedEventArgs)
-    Public Event TimeUpdated(ByVal sender As Object, ByVal e As TimeUpdatedEventArgs)
-
     Private Sub WasapiOutput_PlaybackStopped(sender As Object, e As NAudio.Wave.StoppedEventArgs) Handles AsioOutputProperty.PlaybackStopped
 
         ' Cleared on every stop, so the next playback can loop again after a Stop call set it.
@@ -167,7 +164,7 @@ Public Class AsioPlayer
         RaisePropertyChanged("IsPlaying")
         RaisePropertyChanged("IsStopped")
 
-        RaiseEvent PlaybackStopped(Me, New RoutedEventArgs())
+        RaisePlaybackStopped()
 
         ' e.Exception is Nothing after a normal stop and carries the error after a device failure.
         My.Application.Show.Console.SendMessage("Audio cue playback was stopped.", e.Exception, True)
@@ -186,7 +183,7 @@ Public Class AsioPlayer
         End If
 
         ' Uses the Hours component (0–23), so anything past one day drops the days.
-        RaiseEvent TimeUpdated(Me, New TimeUpdatedEventArgs(RemainingTime.Hours.ToString("D2") + ":" + RemainingTime.Minutes.ToString("D2") + ":" + RemainingTime.Seconds.ToString("D2")))
+        RaiseTimeUpdated(RemainingTime.Hours.ToString("D2") + ":" + RemainingTime.Minutes.ToString("D2") + ":" + RemainingTime.Seconds.ToString("D2"))
 
     End Sub
 
@@ -232,7 +229,7 @@ Public Class AsioPlayer
                 Catch ex As Exception
                     My.Application.Show.Console.SendMessage("There was an error prepping an audio cue for playback!", ex, True)
 
-                    RaiseEvent PlaybackStopped(Me, New RoutedEventArgs())
+                    RaisePlaybackStopped()
 
                     Return
 
@@ -255,6 +252,8 @@ Public Class AsioPlayer
                 ' MultiplexingWaveProvider requires all inputs to share sample rate and bit depth,
                 ' so Silence copies them from the 16-bit stream.
                 Silence = New SilenceWaveProvider(MFS.WaveFormat.SampleRate, MFS.WaveFormat.BitsPerSample)
+                ' Opens the driver the settings chose, by its index among the installed ASIO drivers.
+                AsioOutput = New NAudio.Wave.AsioOut(NAudio.Wave.AsioOut.GetDriverNames()(My.Settings.AsioDriverIndex))
 
                 ' Input channels 0 and 1 are the stereo cue. Index 2 is the first channel of
                 ' Silence and is used to mute an output.
@@ -482,7 +481,7 @@ Public Class AsioPlayer
             WaveController.Volume += FadeInStep
             RaisePropertyChanged("ActualVolume")
 
-            If WaveController.Volume >= TargetVolume Then
+            If WaveController.Volume >= TargetVolume * My.Settings.MasterVolume Then
 
                 DirectCast(sender, Timers.Timer).Stop()
                 RemoveHandler DirectCast(sender, Timers.Timer).Elapsed, AddressOf DoFadeInStep
@@ -578,7 +577,8 @@ Public Class AsioPlayer
         End Get
         Set(value As Single)
 
-            ' Clamped to 0..1, e.g. 1.3 becomes 1. Writes straight to the live channel gain.
+            ' Clamped to 0..1, e.g. 1.3 becomes 1. The live channel gain is scaled by the master
+            ' volume, as in Play.
             If value > 1 Then
                 value = 1
             ElseIf value < 0 Then
@@ -589,7 +589,7 @@ Public Class AsioPlayer
             RaisePropertyChanged("Volume")
 
             If WaveController IsNot Nothing Then
-                WaveController.Volume = value
+                WaveController.Volume = value * My.Settings.MasterVolume
                 RaisePropertyChanged("ActualVolume")
             End If
         End Set
@@ -659,7 +659,7 @@ Public Class AsioPlayer
 #Region " Channels List "
 
     Private ChannelsListProperty As List(Of DeviceChannel) = Nothing
-    Public Property ChannelsList As List(Of DeviceChannel)
+    Public Overrides Property ChannelsList As List(Of DeviceChannel)
         Get
             Return ChannelsListProperty
         End Get

@@ -41,6 +41,25 @@ Public MustInherit Class PlayerBase
     End Sub
 #End Region
 
+#Region " Events "
+    ''' <summary>
+    ''' Declared once here, so a cue handles them on whichever player it holds. A derived player
+    ''' cannot raise a base class event itself; the subs below raise them for it.
+    ''' </summary>
+    <NonSerialized>
+    Public Event PlaybackStopped(ByVal sender As Object, ByVal e As RoutedEventArgs)
+    <NonSerialized>
+    Public Event TimeUpdated(ByVal sender As Object, ByVal e As Helpers.TimeUpdatedEventArgs)
+
+    Protected Sub RaisePlaybackStopped()
+        RaiseEvent PlaybackStopped(Me, New RoutedEventArgs())
+    End Sub
+
+    Protected Sub RaiseTimeUpdated(ByVal NewTime As String)
+        RaiseEvent TimeUpdated(Me, New Helpers.TimeUpdatedEventArgs(NewTime))
+    End Sub
+#End Region
+
 #Region " Properties "
     Public Shared ReadOnly FileProperty As DependencyProperty = DependencyProperty.Register("File", GetType(String), GetType(PlayerBase), New PropertyMetadata(Nothing))
     Public Property File() As String
@@ -110,6 +129,12 @@ Public MustInherit Class PlayerBase
             End If
         End Set
     End Property
+
+    ''' <summary>
+    ''' The cue's channel pairs. Only the WASAPI and ASIO players route channels; Wave output
+    ''' ignores it.
+    ''' </summary>
+    Public Overridable Property ChannelsList As List(Of DeviceChannel)
 #End Region
 
 #Region " Playback Status Flags "

@@ -241,7 +241,7 @@ Namespace Audio.Players
         ''' list.
         ''' </summary>
         Private ChannelsListProperty As List(Of DeviceChannel) = Nothing
-        Public Property ChannelsList As List(Of DeviceChannel)
+        Public Overrides Property ChannelsList As List(Of DeviceChannel)
             Set(value As List(Of DeviceChannel))
                 ChannelsListProperty = value
 
@@ -253,9 +253,6 @@ Namespace Audio.Players
         End Property
 
 
-        Public Event PlaybackStopped(sender As Object, e As RoutedEventArgs)
-        Public Event TimeUpdated(sender As Object, e As TimeUpdatedEventArgs)
-
         Private Sub WasapiOutput_PlaybackStopped(sender As Object, e As StoppedEventArgs) Handles WasapiOutputProperty.PlaybackStopped
             'Reset the loop prevention flag now that playback has stopped.
             PreventLoop = False
@@ -265,7 +262,7 @@ Namespace Audio.Players
             RaisePropertyChanged("IsStopped")
 
             'Raise the playback stopped event
-            RaiseEvent PlaybackStopped(Me, New RoutedEventArgs)
+            RaisePlaybackStopped()
 
             'Notify the user through the console that playback was stopped.
             If My.Application IsNot Nothing Then
@@ -285,7 +282,7 @@ Namespace Audio.Players
             End If
 
             'Raise timeupdated event
-            RaiseEvent TimeUpdated(Me, New TimeUpdatedEventArgs(CurrentTime.Hours.ToString("D2") & ":" & CurrentTime.Minutes.ToString("D2") & ":" & CurrentTime.Seconds.ToString("D2")))
+            RaiseTimeUpdated(CurrentTime.Hours.ToString("D2") & ":" & CurrentTime.Minutes.ToString("D2") & ":" & CurrentTime.Seconds.ToString("D2"))
         End Sub
 
         Private Sub ProcessVolumeChange(sender As Object, e As EventArgs)
@@ -358,7 +355,7 @@ Namespace Audio.Players
                         My.Application.Show.Console.SendMessage("There was an error prepping an audio cue for playback!", ex, True)
 
                         'Raise the playback stopped event
-                        RaiseEvent PlaybackStopped(Me, New RoutedEventArgs)
+                        RaisePlaybackStopped()
 
                         Exit Sub
                     End Try
@@ -634,7 +631,7 @@ Namespace Audio.Players
                 ' a paused cue leaves its state as it was.
                 If IsStopped Then
                     'Raise the playback stopped event
-                    RaiseEvent PlaybackStopped(Me, New RoutedEventArgs)
+                    RaisePlaybackStopped()
                 End If
 
                 Return
@@ -711,7 +708,7 @@ Namespace Audio.Players
         ''' <summary>
         ''' The finalizer is suppressed because everything is released in Dispose(True).
         ''' </summary>
-        Public Overloads Sub Dispose() Implements IDisposable.Dispose
+        Public Overrides Sub Dispose() Implements IDisposable.Dispose
             Dispose(True)
             GC.SuppressFinalize(Me)
         End Sub

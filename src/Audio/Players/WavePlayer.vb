@@ -205,28 +205,12 @@ Namespace Audio.Players
         Private PreventLoop As Boolean = False
 
 
-        ''' <summary>
-        ''' Used by subscribers to indicate playback was stopped
-        ''' </summary>
-        ''' <param name="sender">The object (Cue Service) that sent the notification.</param>
-        ''' <param name="e">No Event Arguments</param>
-        ''' <remarks></remarks>
-        Public Event PlaybackStopped(sender As Object, e As RoutedEventArgs)
-
-        ''' <summary>
-        ''' Used by subscribers to indicate the playback time
-        ''' </summary>
-        ''' <param name="sender">The object (Cue Service) that sent the notification</param>
-        ''' <param name="e">TimeUpdatedEventArgs</param>
-        ''' <remarks></remarks>
-        Public Event TimeUpdated(sender As Object, e As TimeUpdatedEventArgs)
-
         Private Sub WavePlayer_PlaybackStopped(sender As Object, e As NAudio.Wave.StoppedEventArgs) Handles WavePlayerProperty.PlaybackStopped
             PreventLoop = False
             RaisePropertyChanged("IsPlaying")
             RaisePropertyChanged("IsStopped")
             ' e.Exception carries any device error and is passed to the console.
-            RaiseEvent PlaybackStopped(Me, New RoutedEventArgs)
+            RaisePlaybackStopped()
             My.Application.Show.Console.SendMessage("Audio cue playback was stopped.", e.Exception, True)
         End Sub
 
@@ -241,7 +225,7 @@ Namespace Audio.Players
             End If
             ' Reports the time remaining, not the time elapsed. TimeSpan.Hours wraps at 24, so any
             ' whole days are dropped from the text.
-            RaiseEvent TimeUpdated(Me, New TimeUpdatedEventArgs(TimeUpdatedTime.Hours.ToString("D2") & ":" & TimeUpdatedTime.Minutes.ToString("D2") & ":" & TimeUpdatedTime.Seconds.ToString("D2")))
+            RaiseTimeUpdated(TimeUpdatedTime.Hours.ToString("D2") & ":" & TimeUpdatedTime.Minutes.ToString("D2") & ":" & TimeUpdatedTime.Seconds.ToString("D2"))
         End Sub
 
         Private Sub ProcessVolumeChange(sender As Object, e As EventArgs)
@@ -342,7 +326,7 @@ Namespace Audio.Players
                         ' PlaybackStopped is raised even though nothing started, so subscribers
                         ' still learn that the cue ended.
                         My.Application.Show.Console.SendMessage("There was an error prepping an audio cue for playback!", ex1, True)
-                        RaiseEvent PlaybackStopped(Me, New RoutedEventArgs)
+                        RaisePlaybackStopped()
                         Exit Sub
                     End Try
                     PreviousFile = File
@@ -375,7 +359,7 @@ Namespace Audio.Players
                         End If
                     Catch ex As Exception
                         My.Application.Show.Console.SendMessage("There was a problem initializing audio playback!", ex, True)
-                        RaiseEvent PlaybackStopped(Me, New RoutedEventArgs)
+                        RaisePlaybackStopped()
                         Exit Sub
                     End Try
                 End If
@@ -397,7 +381,7 @@ Namespace Audio.Players
                 ' PlaybackStopped is raised only when the device reports Stopped after the failed
                 ' Play call.
                 If IsStopped Then
-                    RaiseEvent PlaybackStopped(Me, New RoutedEventArgs)
+                    RaisePlaybackStopped()
                 End If
                 Exit Sub
             End Try
@@ -450,7 +434,7 @@ Namespace Audio.Players
         ''' Disposes any objects used by the audio player.
         ''' </summary>
         ''' <remarks>Removes the subscription to the master volume</remarks>
-        Public Shadows Sub Dispose() Implements IDisposable.Dispose
+        Public Overrides Sub Dispose() Implements IDisposable.Dispose
 
             ' Do not change this code.  Put clean-up code in the protected Dispose( disposing As Boolean)
             ' procedure
@@ -459,7 +443,7 @@ Namespace Audio.Players
 
         End Sub
 
-        Protected Overridable Shadows Sub Dispose(disposing As Boolean)
+        Protected Overridable Overloads Sub Dispose(disposing As Boolean)
 
             ' When disposing is true, dispose of all managed resources you're holding
             ' (release event subscriptions, contained objects, etc...)

@@ -16,6 +16,8 @@ Public Class CueTypeTemplateSelector : Inherits DataTemplateSelector
                 Return TryCast(Content.FindResource("AudioCueDataTemplate"), DataTemplate)
             ElseIf TypeOf item Is Transport Then
                 Return TryCast(Content.FindResource("TransportCueDataTemplate"), DataTemplate)
+            ElseIf TypeOf item Is Stack Then
+                Return TryCast(Content.FindResource("StackCueDataTemplate"), DataTemplate)
             End If
         End If
         Return Nothing

@@ -54,6 +54,8 @@ Public Class DesignWindow : Inherits Window : Implements INotifyPropertyChanged
 
         SetupRecentProjects()
 
+        If My.Settings.EnableRemoteServer Then Me.IsServerRunning = True
+
         AddHandler Me.Closing, AddressOf DesignWindow_Closing
 
         Me.Cues.Cues.Focus()
@@ -457,7 +459,7 @@ Public Class DesignWindow : Inherits Window : Implements INotifyPropertyChanged
     End Sub
     Public Sub ExecuteCreateArchive(ByVal sender As Object, ByVal e As ExecutedRoutedEventArgs)
         Try
-            Dim cad As New UI.Windows.CreateArchiveDialog
+            Dim cad As New UI.Windows.ArchiveWindow
             cad.Owner = Me
             cad.ShowDialog()
         Catch ex As Exception
@@ -652,18 +654,6 @@ Public Class DesignWindow : Inherits Window : Implements INotifyPropertyChanged
     Private Sub Menu_MouseEnter(ByVal sender As Object, ByVal e As MouseEventArgs) Handles Menu.MouseEnter
 
     End Sub
-
-#Region "Designer Generated"
-    Friend WithEvents ThisWindow As Q2Q.UI.DesignWindow
-    Friend WithEvents TheGrid As System.Windows.Controls.Grid
-    Friend WithEvents Menu As System.Windows.Controls.Menu
-    Friend WithEvents RecentProjects As System.Windows.Controls.MenuItem
-    Friend WithEvents MixerFaderView As System.Windows.Controls.ListView
-    Friend WithEvents Cues As Q2Q.Controls.CueList
-    Friend WithEvents ConsoleGrid As System.Windows.Controls.Grid
-    Friend WithEvents ConsoleText As System.Windows.Controls.TextBox
-    Friend WithEvents StatBar As System.Windows.Controls.Primitives.StatusBar
-#End Region
 
 #Region "Shutdown procedure"
     ''' <summary>

@@ -126,3 +126,20 @@ Public Class LoopingWaveFileReaderTests
     End Sub
 
 End Class
+
+Public Class SilenceWaveProviderTests
+
+    <Fact>
+    Public Sub GivesSilenceInTheFormatItWasMadeForUntilStopped()
+        Dim stereo As WaveFormat = WaveFormat.CreateIeeeFloatWaveFormat(48000, 2)
+        Dim silence As New SilenceWaveProvider(stereo)
+        Assert.Same(stereo, silence.WaveFormat)
+        Assert.Equal(New WaveFormat(44100, 16, 1), New SilenceWaveProvider(44100, 16).WaveFormat)
+        Dim buffer As Byte() = {9, 9, 9, 9, 9, 9}
+        Assert.Equal(4, silence.Read(buffer, 1, 4))
+        Assert.Equal(New Byte() {9, 0, 0, 0, 0, 9}, buffer)
+        silence.Stop()
+        Assert.Equal(-1, silence.Read(buffer, 0, 4))
+    End Sub
+
+End Class

@@ -15,6 +15,14 @@ Public Class RemoteServerTests
         Return port
     End Function
 
+    ''' <summary>
+    ''' Made on a pool thread, which has no synchronization context, so commands are raised in
+    ''' order on the reading thread (xunit's own context would run posts in any order).
+    ''' </summary>
+    Private Shared Function NewServer() As RemoteServer
+        Return Task.Run(Function() New RemoteServer).Result
+    End Function
+
     Private Shared Sub Send(port As Integer, text As String)
         Using client As New TcpClient("localhost", port)
             Dim writer As New StreamWriter(client.GetStream())
@@ -31,7 +39,7 @@ Public Class RemoteServerTests
 
     <Fact>
     Public Sub EachLineRaisesItsCommandAndValue()
-        Dim server As New RemoteServer
+        Dim server As RemoteServer = NewServer()
         Dim commands As New BlockingCollection(Of String)
         AddHandler server.SendCommand, Sub(command, optionValue) commands.Add(command & "|" & optionValue)
         Dim port As Integer = FreePort()
@@ -47,7 +55,7 @@ Public Class RemoteServerTests
 
     <Fact>
     Public Sub ServerOutlivesItsClientsAndListensAgainAfterStop()
-        Dim server As New RemoteServer
+        Dim server As RemoteServer = NewServer()
         Dim commands As New BlockingCollection(Of String)
         AddHandler server.SendCommand, Sub(command, optionValue) commands.Add(command)
         Dim port As Integer = FreePort()

@@ -271,7 +271,8 @@ Partial Public Class Audio : Inherits CueBase
         Player = Nothing
         Status = CueStatus.Standby
         My.Application.Show.Console.SendMessage("Cue #" & Number & " is stopped.")
-        ProcessAutoFollow(Me, True)
+        ' The cue ended when its remaining time ran out, rather than being stopped.
+        ProcessAutoFollow(Me, CurrentTime = "00:00:00")
     End Sub
 
     Private Sub Player_TimeUpdated(sender As Object, e As TimeUpdatedEventArgs) Handles Player.TimeUpdated

@@ -25,7 +25,8 @@ Partial Public Class CueList
             DefaultCueFontSize = e.NewValue
         Else
             If e.SettingName.Contains("Column") Then
-                My.Settings.Save()
+                ' Saved once the new width is stored, which happens after this event.
+                Dispatcher.BeginInvoke(Sub() My.Settings.Save())
             End If
         End If
     End Sub

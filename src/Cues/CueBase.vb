@@ -277,7 +277,7 @@ Public MustInherit Class CueBase : Implements INotifyPropertyChanged, IComparer,
     ''' </summary>
     Protected Sub ProcessAutoStart(ByVal cue As CueBase, ByVal IsRunning As Boolean)
         If cue.TransportAction = CueActions.Pause Then
-            Task.Delay(TimeSpan.FromSeconds(Math.Max(cue.ActionDelay, 0))).ContinueWith(Sub(t) cue.RaiseStartTransportAction())
+            Task.Delay(TimeSpan.FromSeconds(cue.ActionDelay)).ContinueWith(Sub(t) cue.RaiseStartTransportAction())
         ElseIf Not IsRunning Then
             ProcessAutoFollow(cue, True)
         End If

@@ -20,10 +20,11 @@ Partial Class Application
         If e.Args.Length > 0 Then
 
             Try
-                ' Only the first argument is read. A missing file is skipped, and any load
-                ' exception is discarded.
+                ' Only the first argument is read. A missing file is skipped, and a failed load
+                ' (Load reports it and returns Nothing) keeps the empty show.
                 If FileIO.FileSystem.FileExists(e.Args(0)) Then
-                    My.Application.Show.ShowFile = Await Shows.ShowFile.Load(e.Args(0))
+                    Dim loaded = Await Shows.ShowFile.Load(e.Args(0))
+                    If loaded IsNot Nothing Then My.Application.Show.ShowFile = loaded
                 End If
 
             Catch ex As Exception

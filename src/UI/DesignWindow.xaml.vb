@@ -54,7 +54,11 @@ Public Class DesignWindow : Inherits Window : Implements INotifyPropertyChanged
 
         SetupRecentProjects()
 
-        If My.Settings.EnableRemoteServer Then Me.IsServerRunning = True
+        Try
+            If My.Settings.EnableRemoteServer Then Me.IsServerRunning = True
+        Catch ex As Exception
+            My.Application.Show.Console.SendMessage("The remote server could not be started.", ex)
+        End Try
 
         AddHandler Me.Closing, AddressOf DesignWindow_Closing
 

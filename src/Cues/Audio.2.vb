@@ -46,7 +46,7 @@ Partial Public Class Audio : Inherits CueBase
     ''' </summary>
     Public Async Function FindTotalTimeAsync() As Task
         TotalTimeProperty = Await Task.Run(Function()
-                                               Using AudioFileOnDispose As New MediaFoundationReader(Me.FileName)
+                                               Using AudioFileOnDispose As New AudioFileReader(Me.FileName)
                                                    Return AudioFileOnDispose.TotalTime
                                                End Using
                                            End Function)

@@ -3,11 +3,12 @@ Partial Public Class Stack : Inherits CueBase
 
     Private Async Sub StopStackCueAsync(ByVal force As Boolean) Handles Me.StopCueEvent
 
-        ' The stack's own list is stopped first, then auto-follow runs, then the status returns to
-        ' Standby.
+        ' A stop is no end: the stack stops following its cues before its own list is stopped,
+        ' so no auto-follow runs, then the status returns to Standby.
+        For Each c In Me.CueList
+            RemoveHandler c.PropertyChanged, AddressOf ACueChanged
+        Next
         Await Me.CueList.StopAllCues(force)
-
-        Me.ProcessAutoFollow(Me, True)
 
         Me.Status = CueStatus.Standby
 

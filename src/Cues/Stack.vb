@@ -19,6 +19,12 @@ Namespace Cues
                 Exit Sub
             End If
 
+            ' From here until it is stopped, the stack's status follows its cues (once a cue).
+            For Each c In CueList
+                RemoveHandler c.PropertyChanged, AddressOf ACueChanged
+                AddHandler c.PropertyChanged, AddressOf ACueChanged
+            Next
+
             ' Play resumes from the sub-cue already Cued; if none is, the first sub-cue is cued so
             ' playback starts at the top.
             If CueList.Where(Function(c) c.Status = CueStatus.Cued).Count > 0 Then
@@ -69,10 +75,16 @@ Namespace Cues
 
         ''' <summary>
         ''' Passes a sub-cue's property change on under the same name, so listeners on the stack
-        ''' refresh.
+        ''' refresh. A sub-cue's status change updates the stack's; an Active stack whose cues have
+        ''' all ended runs its post action.
         ''' </summary>
         Private Sub ACueChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs)
             RaisePropertyChanged(e.PropertyName)
+            If e.PropertyName = "Status" Then
+                Dim WasActive As Boolean = IsActive
+                UpdateStatus()
+                If WasActive AndAlso Status = CueStatus.Standby Then ProcessAutoFollow(Me, True)
+            End If
         End Sub
 
         Private CueListProperty As New Collections.CueList

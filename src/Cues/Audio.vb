@@ -34,6 +34,8 @@ Partial Public Class Audio : Inherits CueBase
                 Exit Property
             Else
                 FileNameProperty = value
+                ' The cached length was the old file's.
+                TotalTimeProperty = Nothing
                 RaisePropertyChanged("FileName")
                 RaisePropertyChanged("ShortFileName")
                 RaisePropertyChanged("TextDisplay")
@@ -368,6 +370,7 @@ Partial Public Class Audio : Inherits CueBase
         Try
             If Player Is Nothing Then
                 My.Application.Show.Console.SendMessage("A cue attempted to stop itself when it wasn't playing.")
+                Exit Sub
             Else
             End If
             My.Application.Show.Console.SendMessage("Cue #" & Number & " asked to stop")

@@ -38,7 +38,7 @@ Public MustInherit Class CueBase : Implements INotifyPropertyChanged, IComparer,
     ''' <returns></returns>
     Public Function Compare(x As Object, y As Object) As Integer Implements IComparer.Compare
         If (TryCast(x, CueBase)).Number >= 0 Then
-            Return -(If(Object.Equals((DirectCast(x, CueBase)).Number, (DirectCast(y, CueBase)).Number), 1, 0))
+            Return (DirectCast(x, CueBase)).Number.CompareTo((DirectCast(y, CueBase)).Number)
         Else
             ' Cues with a negative number are ordered by display text, ignoring case.
             Dim c As New CaseInsensitiveComparer()
@@ -117,8 +117,8 @@ Public MustInherit Class CueBase : Implements INotifyPropertyChanged, IComparer,
     End Property
 
     ''' <summary>
-    ''' The default comes from settings when the cue is constructed. Transport shadows this property
-    ''' with its own default.
+    ''' The default comes from settings when the cue is constructed. Transport's constructor puts its
+    ''' own default here.
     ''' </summary>
     Private AfterActionProperty As CueActions = My.Settings.DefaultAfterAction
     ''' <summary>

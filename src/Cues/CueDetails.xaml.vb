@@ -45,19 +45,21 @@ Partial Public Class CueDetails : Inherits System.Windows.Window
         InitializeComponent()
         Dim AudioCue As New Audio
         CueProperty = AudioCue
+        IsAudioCue = True
         RaisePropertyChanged("Cue")
     End Sub
     Public Sub New(ByVal Cue As CueBase)
         InitializeComponent()
         Dim CueType As System.Type = Cue.GetType
+        CueProperty = Cue
         ' This is an exact type match, so a subclass of Audio or Transport sets neither flag.
         If CueType = GetType(Audio) Then
-            CueProperty = Cue
             IsAudioCue = True
         ElseIf CueType = GetType(Transport) Then
             IsTransportCue = True
         End If
-        If CType(Cue, Audio).ChannelsList IsNot Nothing Then
+        ' Only an Audio cue has channels.
+        If IsAudioCue AndAlso CType(Cue, Audio).ChannelsList IsNot Nothing Then
             ' Positions 0 to 3 map to pairs 0-1, 2-3, 4-5 and 6-7. The list needs at least four
             ' entries.
             Channel01IsEnabled.IsChecked = CType(CueProperty, Audio).ChannelsList(0).IsEnabled
@@ -71,6 +73,11 @@ Partial Public Class CueDetails : Inherits System.Windows.Window
         Me.Close()
     End Sub
     Private Sub SaveButton_Click(sender As Object, e As RoutedEventArgs) Handles SaveButton.Click
+        If Not IsAudioCue Then
+            ' Only an Audio cue has channels to write back.
+            Me.Close()
+            Exit Sub
+        End If
         ' A fresh list replaces the old one. It is written in the same order the constructor
         ' reads.
         CType(CueProperty, Audio).ChannelsList = New List(Of DeviceChannel)

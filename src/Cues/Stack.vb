@@ -26,10 +26,10 @@ Namespace Cues
             Next
 
             ' Play resumes from the sub-cue already Cued; if none is, the first sub-cue is cued so
-            ' playback starts at the top.
+            ' playback starts at the top. An empty stack has nothing to play.
             If CueList.Where(Function(c) c.Status = CueStatus.Cued).Count > 0 Then
                 CueList.Go()
-            Else
+            ElseIf CueList.Count > 0 Then
                 CueList(0).Status = CueStatus.Cued
                 CueList.Go()
             End If

@@ -26,14 +26,11 @@ Partial Public Class Transport : Inherits CueBase
             If Me.TargetCue > 0 Then
                 Try
                     My.Application.Show.Console.SendMessage("Transport Cue #" & Me.Number & " is trying to stop the Cue #" & Me.TargetCue, Nothing, True)
-                    ' If either lookup returns Nothing, the NullReferenceException is caught below
-                    ' and the sub exits early.
+                    ' If either lookup returns Nothing, the NullReferenceException is caught below.
                     My.Application.Show.ShowFile.CueList.FindCuesList(Me.FullNumber).FindCueByNumber(Me.TargetCue).Stop(True)
                     My.Application.Show.Console.SendMessage("Transport Cue #" & Me.Number & " stopped the Cue #" & Me.TargetCue, Nothing, True)
                 Catch ex As Exception
                     My.Application.Show.Console.SendMessage("Transport Cue #" & Me.Number & " could not stop the cue #" & Me.TargetCue, ex, True)
-                    ' Returning here skips the Standby and auto-start steps at the end.
-                    Exit Sub
                 End Try
             End If
         ElseIf Me.Action = TransportActions.StartCue Then
@@ -64,11 +61,8 @@ Partial Public Class Transport : Inherits CueBase
                     My.Application.Show.Console.SendMessage("Transport Cue #" & Me.Number & " is attempting an AutoPan action on cue #" & Me.TargetCue, Nothing, True)
                     Dim panTargetCue As CueBase = My.Application.Show.ShowFile.CueList.FindCuesList(Me.FullNumber).FindCueByNumber(Me.TargetCue)
 
-                    If panTargetCue Is Nothing Then
-                        Exit Sub
-                    End If
-
-                    ' Targets that are not Audio cues are ignored without any log entry.
+                    ' Missing targets and those that are not Audio cues are ignored without any log
+                    ' entry.
                     If TypeOf panTargetCue Is Audio Then
                         ' Panning applies only while the target is playing. Otherwise this cue
                         ' stops itself and exits before Standby and auto-start.
@@ -92,10 +86,6 @@ Partial Public Class Transport : Inherits CueBase
                     My.Application.Show.Console.SendMessage("Transport Cue #" & Me.Number & " is attempting an AutoFade action on cue #" & Me.TargetCue, Nothing, True)
                     Dim fadeTargetCue As CueBase = My.Application.Show.ShowFile.CueList.FindCuesList(Me.FullNumber).FindCueByNumber(Me.TargetCue)
 
-                    If fadeTargetCue Is Nothing Then
-                        Exit Sub
-                    End If
-
                     If TypeOf fadeTargetCue Is Audio Then
                         ' Fading applies only while the target is playing. Otherwise this cue
                         ' stops itself and exits before Standby and auto-start.
@@ -113,8 +103,8 @@ Partial Public Class Transport : Inherits CueBase
             End If
         End If
 
-        ' Reached only when no branch exited early. Failed stops and missing or idle pan and fade
-        ' targets bypass these two steps.
+        ' Reached only when no branch exited early. Idle pan and fade targets bypass these two
+        ' steps.
         Me.Status = CueStatus.Standby
         Me.ProcessAutoStart(Me, False)
     End Sub

@@ -42,16 +42,15 @@ Partial Public Class Transport : Inherits CueBase
 
     Private AfterActionProperty As CueActions = My.Settings.DefaultTransportCueAfterAction
     ''' <summary>
-    ''' Shadows, not Overrides. Code that holds a CueBase reference reads and writes the base
-    ''' AfterAction, with its own separate default.
+    ''' Reads and writes the base AfterAction, the one code that holds a CueBase reference uses. The
+    ''' field above only holds the transport default, which the constructor stores there.
     ''' </summary>
     Public Shadows Property AfterAction As CueActions
         Get
-            Return AfterActionProperty
+            Return MyBase.AfterAction
         End Get
         Set(value As CueActions)
-            AfterActionProperty = value
-            RaisePropertyChanged("AfterAction")
+            MyBase.AfterAction = value
         End Set
     End Property
 
@@ -61,6 +60,7 @@ Partial Public Class Transport : Inherits CueBase
 
     Public Sub New(ByVal ParentCueNumber As String)
         MyBase.New(ParentCueNumber)
+        MyBase.AfterAction = AfterActionProperty
     End Sub
 
     Private PanDurationProperty As Double = My.Settings.DefaultTransportAutoPanDuration

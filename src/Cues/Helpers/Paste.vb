@@ -68,16 +68,14 @@ Namespace Cues.Helpers
                             End If
 
                         ElseIf c.GetType = GetType(Stack) Then
-                            ' Stack targets read the Stack group's checkboxes, which are collapsed
-                            ' when the source is Audio, so they apply whatever state those hidden
-                            ' boxes hold.
-                            If dialog.StackNotes.IsChecked Then
+                            ' Stack targets also use the Audio group's checkboxes.
+                            If dialog.AudioNotes.IsChecked Then
                                 c.Description = cue.Description
                             End If
-                            If dialog.StackPostAction.IsChecked Then
+                            If dialog.AudioPostAction.IsChecked Then
                                 c.TransportAction = cue.TransportAction
                             End If
-                            If dialog.StackDelay.IsChecked Then
+                            If dialog.AudioDelay.IsChecked Then
                                 c.ActionDelay = cue.ActionDelay
                             End If
                         End If
@@ -122,13 +120,14 @@ Namespace Cues.Helpers
                             End If
 
                         ElseIf c.GetType = GetType(Stack) Then
-                            If dialog.StackNotes.IsChecked Then
+                            ' Only the Transport group is shown, so Stack targets use it too.
+                            If dialog.TransportNotes.IsChecked Then
                                 c.Description = cue.Description
                             End If
-                            If dialog.StackPostAction.IsChecked Then
+                            If dialog.TransportPostAction.IsChecked Then
                                 c.TransportAction = cue.TransportAction
                             End If
-                            If dialog.StackDelay.IsChecked Then
+                            If dialog.TransportDelay.IsChecked Then
                                 c.ActionDelay = cue.ActionDelay
                             End If
                         End If
@@ -141,7 +140,7 @@ Namespace Cues.Helpers
                     If dialog.DialogResult = False Then
                         Exit Sub
                     End If
-                    ' Every cue in the list is cast to Stack when the cue list option is ticked.
+                    ' Only Stack targets take the cue list.
                     For Each c In list
                         If dialog.StackNotes.IsChecked Then
                             c.Description = cue.Description
@@ -152,7 +151,7 @@ Namespace Cues.Helpers
                         If dialog.StackDelay.IsChecked Then
                             c.ActionDelay = cue.ActionDelay
                         End If
-                        If dialog.CueList.IsChecked Then
+                        If dialog.CueList.IsChecked AndAlso c.GetType = GetType(Stack) Then
                             ' The target gets the same CueList object as the source, so both
                             ' stacks then share one list.
                             DirectCast(c, Stack).CueList = DirectCast(cue, Stack).CueList

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports Q2Q.Cues
 Imports Q2Q.Shows
 Imports Xunit
 
@@ -54,6 +55,61 @@ Public Class ArchivingTests
         Assert.Equal(data, target.ToArray)
         Assert.False(source.CanRead)
         Assert.True(target.CanWrite)
+    End Sub
+
+End Class
+
+''' <summary>
+''' A cue for the lists' tests. It is made without its constructor, which reads the settings.
+''' </summary>
+Friend Class TestCue
+    Inherits CueBase
+
+    Public Shared Function Make(number As Double, status As CueStatus) As TestCue
+        Dim cue As TestCue = Runtime.CompilerServices.RuntimeHelpers.GetUninitializedObject(GetType(TestCue))
+        cue.Number = number
+        cue.Status = status
+        Return cue
+    End Function
+
+    Public Overrides Function ToString() As String
+        Return "Test Cue"
+    End Function
+
+    Public Overrides Sub Standby()
+        Status = CueStatus.Standby
+    End Sub
+
+    Public Overrides Sub Start()
+    End Sub
+
+    Public Overrides Sub [Stop](Optional Bool As Boolean = True)
+    End Sub
+
+End Class
+
+Public Class CueListTests
+
+    <Fact>
+    Public Async Function MasterSoloPutsTheCuesNotInSoloInStandby() As Task
+        Dim list As New Q2Q.Collections.CueList From {TestCue.Make(1, CueStatus.Cued), TestCue.Make(2, CueStatus.Cued)}
+        list(1).SoloState = True
+        Await list.ActivateMasterSolo(True)
+        Assert.Equal(CueStatus.Standby, list(0).Status)
+        Assert.Equal(CueStatus.Cued, list(1).Status)
+    End Function
+
+End Class
+
+Public Class ShowFileTests
+
+    <Fact>
+    Public Sub LastActiveCueNeedNotBeAnAudioCue()
+        Dim show As New ShowFile
+        Dim last As TestCue = TestCue.Make(2, CueStatus.Active)
+        show.CueList.Add(TestCue.Make(1, CueStatus.Active))
+        show.CueList.Add(last)
+        Assert.Same(last, show.LastActiveCue)
     End Sub
 
 End Class

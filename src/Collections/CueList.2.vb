@@ -22,7 +22,7 @@ Partial Public Class CueList : Inherits ObservableCollection(Of CueBase)
         '' For each cue in the deck call a Solo State.
         If soloState = True Then
             For Each cue As CueBase In Me
-                If cue.SoloState = False And cue.SoloState <> Nothing Then
+                If cue.SoloState = False Then
                     cue.Standby()
                 End If
             Next

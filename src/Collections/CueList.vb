@@ -132,10 +132,10 @@ Namespace Collections
                 AddHandler cue.PropertyChanged, AddressOf My.Application.Show.ShowFile.ACueIsChanged
                 My.Application.Show.ShowFile.IsSaved = False
                 Sort()
-            ElseIf Contains(cue) Then
+            ElseIf Contains(cue.Number) Then
                 If MsgBox("A cue with this number already exists. Do you want to increment this number by .1 and retry?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
-                    cue.Number = CType((cue.Number + 1).ToString.Split(".")(0), Double)
-                    Me.Add(cue)
+                    cue.Number = CDbl(CDec(cue.Number) + 0.1D)
+                    AddCue(cue)
                 End If
             Else
                 Me.Add(cue)
@@ -175,13 +175,13 @@ Namespace Collections
         ''' Starts q. If the next cue by position is in Standby, it is cued and chained according to
         ''' q's transport action. Next starts it straight away, recursing down a run of Next cues.
         ''' AdvanceAtEnd and Pause start it when q raises StartTransportAction. Other actions leave
-        ''' it cued. Any exception is caught and discarded.
+        ''' it cued. Any exception is caught and reported on the console.
         ''' </summary>
         Public Sub StartCue(q As CueBase)
             Try
                 ' Comparing with the maximum only detects the last position when the list is
-                ' sorted.
-                If Not q.FullNumber = Me.Max.FullNumber AndAlso Me(Me.IndexOf(q) + 1) IsNot Nothing Then
+                ' sorted, so the position is checked too.
+                If Not q.FullNumber = Me.Max.FullNumber AndAlso Me.IndexOf(q) < Me.Count - 1 Then
                     Dim r As CueBase = Me(Me.IndexOf(q) + 1)
                     If r.Status = CueStatus.Standby Then
                         r.Status = CueStatus.Cued
@@ -222,7 +222,7 @@ Namespace Collections
                     q.Start()
                 End If
             Catch ex As Exception
-
+                My.Application.Show.Console.SendMessage("There was a problem starting a cue.", ex, True)
             End Try
         End Sub
 

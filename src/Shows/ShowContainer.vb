@@ -112,7 +112,9 @@ Namespace Shows
                         items(0) = cue.ActionDelay
                         items(1) = temp(1)
                         Dim DelayThread As New System.Threading.Thread(AddressOf DelayedStart)
-                        ThreadList.Add(DelayThread)
+                        SyncLock ThreadList
+                            ThreadList.Add(DelayThread)
+                        End SyncLock
                         DelayThread.SetApartmentState(Threading.ApartmentState.STA)
                         DelayThread.Start(items)
                         ' Stops Go from starting the next cue now, because the delay thread starts
@@ -138,19 +140,24 @@ Namespace Shows
                                                  End Sub)
                 ' A finished thread removes itself, so ClearActiveThreads only aborts pending
                 ' delays.
-                ThreadList.Remove(Threading.Thread.CurrentThread)
+                SyncLock ThreadList
+                    ThreadList.Remove(Threading.Thread.CurrentThread)
+                End SyncLock
             Catch
             End Try
         End Sub
 
         Public Sub ClearActiveThreads()
             Try
-                For Each Thread As Threading.Thread In ThreadList
-                    ' Aborting pending delay threads keeps a stopped show from starting cues
-                    ' later.
-                    Thread.Abort()
-                Next
-                ThreadList.Clear()
+                ' Delay threads remove themselves from the list, so it is held while it is walked.
+                SyncLock ThreadList
+                    For Each Thread As Threading.Thread In ThreadList
+                        ' Aborting pending delay threads keeps a stopped show from starting cues
+                        ' later.
+                        Thread.Abort()
+                    Next
+                    ThreadList.Clear()
+                End SyncLock
             Catch
 
             End Try

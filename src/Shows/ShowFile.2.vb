@@ -13,8 +13,8 @@ Namespace Shows
   Partial Public Class ShowFile
     Implements INotifyPropertyChanged
 
-    Public Shared Async Function Load(FileName As String) As Task(Of ShowFile)
-      If My.Application.Show.ShowFile.IsSaved = False AndAlso My.Application.Show.ShowFile.CueList.Count > 0 Then
+    Public Shared Async Function Load(FileName As String, Optional AskToSave As Boolean = True) As Task(Of ShowFile)
+      If AskToSave AndAlso My.Application.Show.ShowFile.IsSaved = False AndAlso My.Application.Show.ShowFile.CueList.Count > 0 Then
         If MsgBox("The current show has not been saved. Are you sure you want to continue?", MsgBoxStyle.YesNo) = MsgBoxResult.No Then
           My.Application.Show.Console.SendMessage("Canceled loading a project file.",, True)
           Return Nothing
@@ -23,12 +23,14 @@ Namespace Shows
       Await My.Application.Show.ShowFile.CueList.StopAllCues(False)
       Try
 
-        Dim fs As New FileStream(FileName, System.IO.FileMode.Open)
+        Dim obj As ShowFile
+        Using fs As New FileStream(FileName, System.IO.FileMode.Open, FileAccess.Read)
 
-        Dim formatter As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
+          Dim formatter As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
+          formatter.Binder = New ShowFileBinder
 
-        Dim obj As ShowFile = formatter.Deserialize(fs)
-        fs.Close()
+          obj = formatter.Deserialize(fs)
+        End Using
         Dim sFile As New FileInfo(FileName)
         Dim saved As Boolean = False
         If obj.Path <> sFile.DirectoryName Then
@@ -87,8 +89,38 @@ Namespace Shows
         MsgBox("Please select a valid project file to open.", MsgBoxStyle.Critical)
         Return Nothing
       End If
-      Return Await Load(o.FileName)
+      ' The unsaved show was asked about above.
+      Return Await Load(o.FileName, False)
     End Function
+
+    ''' <summary>
+    ''' Lets a show file bring back only the types a show holds: the show, its cue lists, its cues,
+    ''' their channels and enums, and the framework collections these are kept in. Any other type
+    ''' stops the load.
+    ''' </summary>
+    Private Class ShowFileBinder
+      Inherits System.Runtime.Serialization.SerializationBinder
+
+      Private Shared ReadOnly ShowTypes As Type() = {GetType(ShowFile), GetType(Collections.CueList), GetType(CueBase),
+        GetType(Cues.Audio), GetType(Stack), GetType(Transport), GetType(DeviceChannel), GetType(DeviceChannelType),
+        GetType(CueActions), GetType(TransportActions), GetType(TimeSpan), GetType(List(Of )), GetType(IList(Of )),
+        GetType(ObjectModel.ObservableCollection(Of )),
+        GetType(ObjectModel.ObservableCollection(Of )).GetNestedType("SimpleMonitor", Reflection.BindingFlags.NonPublic)}
+
+      Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+        Dim t As Type = Type.GetType(typeName & ", " & assemblyName)
+        If t Is Nothing OrElse Not IsShowType(t) Then
+          Throw New System.Runtime.Serialization.SerializationException("A show file cannot hold the type " & typeName & ".")
+        End If
+        Return t
+      End Function
+
+      Private Shared Function IsShowType(t As Type) As Boolean
+        If t.IsArray Then Return IsShowType(t.GetElementType)
+        If t.IsGenericType Then Return ShowTypes.Contains(t.GetGenericTypeDefinition) AndAlso t.GetGenericArguments.All(AddressOf IsShowType)
+        Return ShowTypes.Contains(t)
+      End Function
+    End Class
 
 
     ''' <summary>

@@ -280,7 +280,7 @@ Partial Public Class ShowFile
             If CueList.Contains(cue) Then
                 If MsgBox("A cue with this number already exists. Do you want to increment this number by .1 and retry?",
                           MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
-                    cue.Number = (cue.Number + 1).ToString.Split(New Char() {"."})(0)
+                    cue.Number = CDbl(CDec(cue.Number) + 0.1D)
                     AddCue(cue)
                 End If
             Else
@@ -339,7 +339,7 @@ Partial Public Class ShowFile
     ''' <summary>
     ''' Returns the most recent cue that was active or was started to be active.
     ''' </summary>
-    Public Function LastActiveCue() As Cues.Audio
+    Public Function LastActiveCue() As Cues.CueBase
         Dim AudioCues As New List(Of Cues.CueBase)
         For Each Cue In CueList
             If Cue.Status = CueStatus.Active Then

@@ -125,6 +125,57 @@ Public Class LoopingWaveFileReaderTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ReadOfADisposedReaderFailsInsteadOfHanging()
+        Dim path As String = MakeWave()
+        Try
+            Dim reader As New LoopingWaveFileReader(path)
+            reader.Dispose()
+            Dim buffer(99) As Byte
+            Dim read As Task(Of Integer) = Task.Run(Function() reader.Read(buffer, 0, 100))
+            Assert.Throws(Of AggregateException)(Sub() read.Wait(5000))
+        Finally
+            File.Delete(path)
+        End Try
+    End Sub
+
+End Class
+
+Public Class LoopingAiffFileReaderTests
+
+    ''' <summary>
+    ''' A mono 8-bit AIFF of 100 samples, each holding its own index.
+    ''' </summary>
+    Private Shared Function MakeAiff() As Stream
+        Dim file As New MemoryStream
+        Using writer As New AiffFileWriter(file, New WaveFormat(100, 8, 1))
+            writer.Write(Enumerable.Range(0, 100).Select(Function(i) CByte(i)).ToArray(), 0, 100)
+        End Using
+        Return New MemoryStream(file.ToArray())
+    End Function
+
+    <Fact>
+    Public Sub LastReadKeepsItsBytesWhenNotLooping()
+        Using reader As New LoopingAiffFileReader(MakeAiff())
+            Dim buffer(149) As Byte
+            Assert.Equal(100, reader.Read(buffer, 0, 150))
+            Assert.Equal(99, buffer(99))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LoopingReadGivesTheLastBytesThenGoesOnFromTheStartTime()
+        Using reader As New LoopingAiffFileReader(MakeAiff()) With {.EnableLooping = True, .StartTime = TimeSpan.FromSeconds(0.5)}
+            Dim buffer(149) As Byte
+            ' Samples 50 to 99, then samples 50 to 69.
+            Assert.Equal(50, reader.Read(buffer, 0, 150))
+            Assert.Equal(99, buffer(49))
+            Assert.Equal(20, reader.Read(buffer, 0, 20))
+            Assert.Equal(50, buffer(0))
+            Assert.Equal(69, buffer(19))
+        End Using
+    End Sub
+
 End Class
 
 Public Class SilenceWaveProviderTests

@@ -46,23 +46,25 @@ Public Class LoopingAiffFileReader
             Try
                 Dim bytesRead As Integer
                 bytesRead = MyBase.Read(buffer, offset + totalBytesread, count - totalBytesread)
-                ' The end is found by CurrentTime reaching TotalTime, not by a zero-byte read. The
-                ' early returns skip DoRead.
+                ' The end is found by CurrentTime reaching TotalTime, not by a zero-byte read.
                 If Me.TotalTime.TotalMilliseconds - Me.CurrentTime.TotalMilliseconds <= 0 Then
                     ' Position 0 at the end means there is no data, so stop rather than seek
                     ' forever.
                     If Me.Position = 0 OrElse Not EnableLooping Then
+                        totalBytesread += bytesRead
                         Exit Do
                     Else
                         Me.CurrentTime = StartTime
                         totalBytesread += bytesRead
-                        Return 0
+                        ' AiffFileReader cannot read at an offset, so the next call goes on from
+                        ' StartTime.
+                        Exit Do
                     End If
                 Else
                     totalBytesread += bytesRead
                 End If
             Catch
-                Return 0
+                Throw
             End Try
         Loop
         RaiseEvent DoRead(Me, New EventArgs)

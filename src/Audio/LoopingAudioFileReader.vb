@@ -169,7 +169,9 @@ Public Class LoopingAudioFileReader
                 Dim temp As System.IO.Packaging.ZipPackagePart = DirectCast(TPLpak.GetPart(Shows.Archiving.GetAudioUri(fileName)), System.IO.Packaging.ZipPackagePart)
                 If temp IsNot Nothing Then
                     If ReaderType = AudioFileReaders.Aiff OrElse ReaderType = AudioFileReaders.Wave OrElse ReaderType = AudioFileReaders.Mp3 Then
-                        temp.GetStream.CopyTo(Stream)
+                        Using partStream As IO.Stream = temp.GetStream
+                            partStream.CopyTo(Stream)
+                        End Using
                         Stream.Flush()
                         ' Rewind after copying so the reader parses from the header.
                         Stream.Position = 0
@@ -179,7 +181,9 @@ Public Class LoopingAudioFileReader
                         Stream.Position = 0
 
                         'For other filetypes Naudio doesn't support
-                        temp.GetStream.CopyTo(Stream)
+                        Using partStream As IO.Stream = temp.GetStream
+                            partStream.CopyTo(Stream)
+                        End Using
 
 
                         Try
@@ -190,7 +194,7 @@ Public Class LoopingAudioFileReader
                             End If
                             ' Write errors are swallowed. The reader below is still opened on this
                             ' path and uses whatever file is there, or throws.
-                            Using tempFile As New FileStream(My.Application.Show.ShowFile.Path & "\q2qAudio.Temp\" & FileIO.FileSystem.GetName(fileName), FileMode.OpenOrCreate)
+                            Using tempFile As New FileStream(My.Application.Show.ShowFile.Path & "\q2qAudio.Temp\" & FileIO.FileSystem.GetName(fileName), FileMode.Create)
                                 Stream.WriteTo(tempFile)
                             End Using
                         Catch

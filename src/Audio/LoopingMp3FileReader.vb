@@ -62,6 +62,7 @@ Public Class LoopingMp3FileReader
                 End If
                 totalBytesread += bytesRead
             Catch
+                Throw
             End Try
         Loop
         RaiseEvent DoRead(Me, New EventArgs)

@@ -55,6 +55,7 @@ Public Class LoopingWaveFileReader
                 End If
                 totalBytesread += bytesRead
             Catch
+                Throw
             End Try
         Loop
         RaiseEvent DoRead(Me, New EventArgs)

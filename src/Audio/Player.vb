@@ -434,9 +434,18 @@ Public Class Player
 
             'If there's a previous file, fully release it since we're playing a different one
             If PreviousFile IsNot Nothing AndAlso PreviousFile <> "" AndAlso PreviousFile <> File Then
-                ' Only a change of file drops the reader. Replaying the same file keeps the reader
-                ' and the chain built around it.
-                Reader.Dispose()
+                ' Only a change of file drops the output and the reader. Replaying the same file
+                ' keeps the reader and the chain built around it. The old output is taken off its
+                ' handler before it stops, so its stop is not reported for the new file.
+                If WasapiOutput IsNot Nothing Then
+                    Dim OldOutput As WasapiOut = WasapiOutput
+                    WasapiOutput = Nothing
+                    OldOutput.Dispose()
+                End If
+                ' A file that failed to open, or a disposed player, leaves no reader.
+                If Reader IsNot Nothing Then
+                    Reader.Dispose()
+                End If
                 Reader = Nothing
             End If
 
@@ -612,6 +621,11 @@ Public Class Player
                     End If
                 Catch
                     My.Application.Show.Console.SendMessage("There was a problem initializing audio playback!", True)
+                    ' The reader is dropped so the next Play builds the chain again.
+                    Reader.Dispose()
+                    Reader = Nothing
+                    RaiseEvent PlaybackStopped(Me, New RoutedEventArgs())
+                    Exit Sub
                 End Try
             End If
 
@@ -663,15 +677,18 @@ Public Class Player
     End Sub
 
     ''' <summary>
-    ''' The output device is not stopped here. Once the silence source is stopped, PlaybackStopped
-    ''' is raised at once rather than waiting for the device. PreventLoop is only reset by the
-    ''' output's own PlaybackStopped handlers.
+    ''' The silence source and the output device are both stopped, so the cue input no longer
+    ''' plays. PlaybackStopped is raised at once rather than waiting for the device. PreventLoop is
+    ''' only reset by the output's own PlaybackStopped handlers.
     ''' </summary>
     Public Sub FakeStop()
         'Stop playback by stopping the playback of silence. Hooks into events fired on stopping playback in other code
 
         'Stop the silence provider
         Silence.Stop()
+
+        'Stop the output, which still reads the cue input
+        WasapiOutput.Stop()
 
         'Triggering the event to formally state we're done playing through the active player codec
         RaiseEvent PlaybackStopped(Me, New RoutedEventArgs())
@@ -735,6 +752,7 @@ Public Class Player
             End If
 
             If Not WasapiOutput Is Nothing Then
+                WasapiOutput.Dispose()
                 WasapiOutput = Nothing
                 Silence = Nothing
                 Multiplex = Nothing
@@ -829,8 +847,8 @@ Public Class Player
     ''' <summary>
     ''' FadeInDuration is in seconds and the timer ticks every 100 ms, hence the division by 10.
     ''' TargetVolume 0.5 over 2 s gives 0.025 per tick for 20 ticks. Every caller checks
-    ''' FadeInDuration above zero first. IsFadingIn stays True after the fade completes until
-    ''' FadeOut clears it.
+    ''' FadeInDuration above zero first. IsFadingIn is cleared when the fade completes, or by
+    ''' FadeOut.
     ''' </summary>
     Private Sub FadeIn()
         'Slightly change the volume over time until it's at a certain level
@@ -872,6 +890,9 @@ Public Class Player
 
                 'Remove the fade event from the timer
                 RemoveHandler DirectCast(sender, Timer).Elapsed, AddressOf DoFadeInStep
+
+                'Update the fade flag, so the next cue can fade in
+                IsFadingIn = False
             End If
         End If
     End Sub
@@ -960,12 +981,15 @@ Public Class Player
                     RaisePropertyChanged("IsStopped")
                     RaisePropertyChanged("IsPaused")
                 Else
-                    ' For WASAPI, the stop goes through the silence source and raises
-                    ' PlaybackStopped.
+                    ' For WASAPI, the stop goes through the silence source and the output, and
+                    ' raises PlaybackStopped.
                     FakeStop()
                 End If
 
             End If
+
+            'Update the fade flag, so the next loop or Stop can fade out again
+            IsFadingOut = False
         End If
     End Sub
 

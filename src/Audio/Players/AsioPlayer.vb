@@ -213,11 +213,18 @@ Public Class AsioPlayer
             PlaybackStateEnumeration = AsioOutput.PlaybackState
         End If
 
-        ' When paused, the existing chain is reused and only the seek and Play below run.
+        ' When paused, the existing chain is reused and only the Play below runs.
         If PlaybackStateEnumeration <> NAudio.Wave.PlaybackState.Paused Then
-            ' A different file from the one the reader was built on forces a new reader.
+            ' A different file from the one the reader was built on forces a new reader. The old
+            ' output, which holds the driver, and the old channel are released with it; the output
+            ' is let go first, so its stop is not reported as the end of the new chain. A reader
+            ' that failed to open, or a disposed player, leaves nothing to release.
             If PreviousFile IsNot Nothing AndAlso PreviousFile <> "" AndAlso PreviousFile <> File Then
-                Reader.Dispose()
+                Dim OldOutput As NAudio.Wave.AsioOut = AsioOutput
+                AsioOutput = Nothing
+                If OldOutput IsNot Nothing Then OldOutput.Dispose()
+                If WaveController IsNot Nothing Then WaveController.Dispose()
+                If Reader IsNot Nothing Then Reader.Dispose()
                 Reader = Nothing
             End If
 
@@ -319,14 +326,29 @@ Public Class AsioPlayer
 
                     My.Application.Show.Console.SendMessage("There was a problem initializing audio playback!", ex, True)
 
+                    RaisePlaybackStopped()
+
+                    Return
+
                 End Try
+
+            ElseIf PlaybackStateEnumeration = NAudio.Wave.PlaybackState.Stopped Then
+
+                ' A kept chain may have been faded to zero by a stop, so it starts again at the
+                ' level, or with the fade-in, that a new chain gets.
+                WaveController.Volume = If(FadeInDuration > 0 AndAlso UseFade, 0, TargetVolume * My.Settings.MasterVolume)
+                RaisePropertyChanged("ActualVolume")
+                If FadeInDuration > 0 AndAlso UseFade Then FadeIn()
 
             End If
 
         End If
 
-        ' Seeks to StartTime on every Play, including resume from pause.
-        WaveController.CurrentTime = StartTime
+        ' Seeks to StartTime on a play from stopped. A paused or playing cue carries on from where
+        ' it is.
+        If AsioOutput.PlaybackState = NAudio.Wave.PlaybackState.Stopped Then
+            WaveController.CurrentTime = StartTime
+        End If
 
         AsioOutput.Play()
 
@@ -485,6 +507,7 @@ Public Class AsioPlayer
 
                 DirectCast(sender, Timers.Timer).Stop()
                 RemoveHandler DirectCast(sender, Timers.Timer).Elapsed, AddressOf DoFadeInStep
+                IsFadingIn = False
 
             End If
 
@@ -540,6 +563,7 @@ Public Class AsioPlayer
 
                 DirectCast(sender, Timers.Timer).Stop()
                 RemoveHandler DirectCast(sender, Timers.Timer).Elapsed, AddressOf DoFadeOutStep
+                IsFadingOut = False
 
                 ' A looping cue not stopped through Stop fades back in when it wraps, instead of
                 ' stopping.
@@ -548,7 +572,7 @@ Public Class AsioPlayer
                     If FadeInDuration > 0 Then
                         Me.FadeIn()
                     Else
-                        WaveController.Volume = TargetVolume
+                        WaveController.Volume = TargetVolume * My.Settings.MasterVolume
                         RaisePropertyChanged("ActualVolume")
                     End If
                 Else

@@ -334,9 +334,15 @@ Namespace Audio.Players
                     PreviousFile <> File Then
 
 
-                    ' Only the reader is released here. The new chain built below replaces the
-                    ' controller, multiplexer and output.
-                    Reader.Dispose()
+                    ' The old output, controller and reader are released here, the output first so
+                    ' that it stops reading. The output is let go before it is disposed, so its stop
+                    ' is not reported as the end of the new chain built below. A reader that failed
+                    ' to open, or a disposed player, leaves nothing to release.
+                    Dim OldOutput As WasapiOut = WasapiOutput
+                    WasapiOutput = Nothing
+                    If OldOutput IsNot Nothing Then OldOutput.Dispose()
+                    If WaveController IsNot Nothing Then WaveController.Dispose()
+                    If Reader IsNot Nothing Then Reader.Dispose()
                     Reader = Nothing
                 End If
 
@@ -348,8 +354,8 @@ Namespace Audio.Players
                     'audio cue could not be played.
                     Try
                         ' The chain is built only when a new reader is made. Playing the same file
-                        ' again reuses the existing output, routing and volume, so changes to
-                        ' channels or show settings take effect only after the reader is replaced.
+                        ' again reuses the existing output and routing, so changes to channels or
+                        ' show settings take effect only after the reader is replaced.
                         Reader = New LoopingAudioFileReader(File)
                     Catch ex As Exception
                         My.Application.Show.Console.SendMessage("There was an error prepping an audio cue for playback!", ex, True)
@@ -609,6 +615,13 @@ Namespace Audio.Players
                         My.Application.Show.Console.SendMessage("There was a problem initializing audio playback!", ex, True)
                     End Try
 
+                ElseIf CurrentState = PlaybackState.Stopped Then
+                    ' A kept chain is rewound, and may have been faded to zero by a stop, so it
+                    ' starts again at the level, or with the fade-in, that a new chain gets.
+                    WaveController.CurrentTime = StartTime
+                    WaveController.Volume = If(FadeInDuration > 0 AndAlso UseFade, 0, TargetVolume * My.Settings.MasterVolume)
+                    RaisePropertyChanged("ActualVolume")
+                    If FadeInDuration > 0 AndAlso UseFade Then FadeIn()
                 End If
 
             End If
@@ -715,8 +728,13 @@ Namespace Audio.Players
 
         Protected Overridable Overloads Sub Dispose(disposing As Boolean)
             ' Removing the handler drops the main window's reference to this player. While the
-            ' handler is attached, the window's event keeps the player alive.
-            RemoveHandler CType(My.Application.MainWindow, Q2Q.UI.DesignWindow).MasterVolumeChanged, AddressOf ProcessVolumeChange
+            ' handler is attached, the window's event keeps the player alive. As in the
+            ' constructor, a main window that is not a DesignWindow is passed over.
+            Try
+                RemoveHandler CType(My.Application.MainWindow, Q2Q.UI.DesignWindow).MasterVolumeChanged, AddressOf ProcessVolumeChange
+            Catch
+
+            End Try
             If disposing Then
 
                 If WaveController IsNot Nothing Then
@@ -797,10 +815,9 @@ Namespace Audio.Players
                             'Stop Timer That Calls This
                             CType(sender, Timer).Stop()
                             RemoveHandler CType(sender, Timer).Elapsed, AddressOf DoFadeInStep
-                            ' IsFadingIn stays True after the timer is cleared, so FadeIn does
-                            ' nothing again until FadeOut resets the flag. This is why Play and
-                            ' Pause also check the timer for Nothing.
+                            ' The finished fade clears its flag, so a later Play can fade in again.
                             FadeInTimer = Nothing
+                            IsFadingIn = False
                         End If
 
                     Catch
@@ -890,7 +907,7 @@ Namespace Audio.Players
                                 If FadeInDuration > 0 Then
                                     FadeIn()
                                 Else
-                                    WaveController.Volume = TargetVolume
+                                    WaveController.Volume = TargetVolume * My.Settings.MasterVolume
                                     RaisePropertyChanged("ActualVolume")
                                 End If
 

@@ -312,9 +312,10 @@ Namespace Audio.Players
             ' rebuilt or re-initialised.
             If WavePlayer.PlaybackState <> PlaybackState.Paused Then
                 ' A new File disposes the old reader, so the block below opens the new file. The
-                ' same file keeps the existing reader and device setup.
+                ' same file keeps the existing reader and device setup. A reader that failed to
+                ' open, or was disposed, leaves nothing to dispose.
                 If PreviousFile IsNot Nothing AndAlso PreviousFile <> "" AndAlso PreviousFile <> File Then
-                    Reader.Dispose()
+                    If Reader IsNot Nothing Then Reader.Dispose()
                     Reader = Nothing
                 End If
                 ' Setup runs only when there is no reader, which is the first play or after a file
@@ -362,11 +363,19 @@ Namespace Audio.Players
                         RaisePlaybackStopped()
                         Exit Sub
                     End Try
+                ElseIf WavePlayer.PlaybackState = PlaybackState.Stopped Then
+                    ' A kept chain may have been faded to zero by a stop, so it starts again at the
+                    ' level, or with the fade-in, that a new chain gets.
+                    WaveController.Volume = If(FadeInDuration > 0 AndAlso UseFade, 0, TargetVolume * My.Settings.MasterVolume)
+                    RaisePropertyChanged("ActualVolume")
+                    If FadeInDuration > 0 AndAlso UseFade Then FadeIn()
                 End If
             End If
-            ' The position is set before every Play call, and it rewinds a reader kept from an
-            ' earlier run.
-            WaveController.CurrentTime = StartTime
+            ' The position is set on a play from stopped, and it rewinds a reader kept from an
+            ' earlier run. A paused or playing cue carries on from where it is.
+            If WavePlayer.PlaybackState = PlaybackState.Stopped Then
+                WaveController.CurrentTime = StartTime
+            End If
             Try
                 WavePlayer.Play()
                 ' This restarts a fade timer that Pause stopped, so the fade continues from the
@@ -450,7 +459,12 @@ Namespace Audio.Players
             ' When disposing is false, only dispose of the native resources
             ' (release COM references, free shared memory blocks, etc...)
             'Remove subscription to the MasterVolumeChanged event
-            RemoveHandler DirectCast(My.Application.MainWindow, DesignWindow).MasterVolumeChanged, AddressOf ProcessVolumeChange
+            ' As in the constructor, a main window that is not a DesignWindow is passed over.
+            Try
+                RemoveHandler DirectCast(My.Application.MainWindow, DesignWindow).MasterVolumeChanged, AddressOf ProcessVolumeChange
+            Catch
+
+            End Try
 
             ' After resources are released, set their references to Nothing
             If disposing Then
@@ -512,6 +526,7 @@ Namespace Audio.Players
                     DirectCast(sender, Timer).Stop()
                     RemoveHandler DirectCast(sender, Timer).Elapsed, AddressOf DoFadeInStep
                     FadeInTimer = Nothing
+                    IsFadingIn = False
                 End If
             End If
         End Sub
@@ -577,7 +592,7 @@ Namespace Audio.Players
                             If FadeInDuration > 0 Then
                                 FadeIn()
                             Else
-                                WaveController.Volume = TargetVolume
+                                WaveController.Volume = TargetVolume * My.Settings.MasterVolume
                                 RaisePropertyChanged("ActualVolume")
                             End If
                         Else
@@ -687,6 +702,9 @@ Namespace Audio
                     End If
                     totalBytesRead += bytesRead
                 Catch
+                    ' A failed read ends this call with what was read so far, as the end of the
+                    ' stream does.
+                    Exit While
                 End Try
 
             End While

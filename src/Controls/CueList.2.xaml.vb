@@ -4,6 +4,7 @@ Namespace Controls
 Partial Public Class CueList
 
   Private Async Sub LoadAudioFiles(sender As Object, e As ExecutedRoutedEventArgs)
+    e.Handled = True
     If e.Parameter IsNot Nothing AndAlso e.Parameter.GetType Is GetType(Q2Q.Cues.Stack) Then
       For Each cue In Await Q2Q.Cues.Audio.LoadMultipleFilesToCues(CType(e.Parameter, Q2Q.Cues.Stack).FullNumber)
         CType(e.Parameter, Q2Q.Cues.Stack).CueList.AddCue(cue)
@@ -17,7 +18,6 @@ Partial Public Class CueList
         CueListing.AddCue(cue)
       Next
     End If
-    e.Handled = True
   End Sub
 
 End Class

@@ -249,9 +249,9 @@ Partial Public Class CueList
             ' ShowDialog returns a nullable Boolean. Closing the dialog without a result counts as
             ' cancel.
             If changeCueNumberWindow.ShowDialog Then
-                ' Any cue already holding the target number is removed before the renumber, so the
-                ' list never holds two cues with the same number.
-                If Not CueListing.FindCueByNumber(changeCueNumberWindow.Number.Value) Is Nothing Then
+                ' Any other cue already holding the target number is removed before the renumber, so
+                ' the list never holds two cues with the same number.
+                If Not CueListing.FindCueByNumber(changeCueNumberWindow.Number.Value) Is Nothing AndAlso Not changeCueNumberWindow.Number.Value = CType(e.Parameter, CueBase).Number Then
                     If MsgBox("A cue with this number already exists. Do you want to overwrite this cue?", MsgBoxStyle.YesNo) = vbYes Then
                         CueListing.Remove(changeCueNumberWindow.Number.Value)
                     Else
@@ -315,6 +315,8 @@ Partial Public Class CueList
     End Sub
 
     Public Async Sub ExecuteBulkAddAudioCues(ByVal sender As Object, ByVal e As System.Windows.Input.ExecutedRoutedEventArgs)
+        ' Set before the first Await, so the command stops here and reaches no parent cue list.
+        e.Handled = True
         If Not e.Parameter Is Nothing AndAlso e.Parameter.GetType() Is GetType(Q2Q.Cues.Stack) Then
             ' Cues are added only after all files have loaded. If no files are loaded, nothing is
             ' added.
@@ -330,7 +332,6 @@ Partial Public Class CueList
                 CueListing.AddCue(Cue)
             Next
         End If
-        e.Handled = True
     End Sub
 
     Public Sub ExecuteAddTransportCue(ByVal sender As Object, ByVal e As System.Windows.Input.ExecutedRoutedEventArgs)

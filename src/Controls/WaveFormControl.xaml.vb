@@ -14,7 +14,7 @@ Namespace Controls
 ''' </summary>
 Public Class WaveFormControl
 
-    Public Shared ReadOnly AudioFileProperty As DependencyProperty = DependencyProperty.Register("AudioFile", GetType(String), GetType(WaveFormControl), New PropertyMetadata(""))
+    Public Shared ReadOnly AudioFileProperty As DependencyProperty = DependencyProperty.Register("AudioFile", GetType(String), GetType(WaveFormControl), New PropertyMetadata("", AddressOf AudioFileChanged))
 
     Public Property AudioFile As String
         Get
@@ -23,13 +23,20 @@ Public Class WaveFormControl
         Set(ByVal Value As String)
             If GetValue(AudioFileProperty) <> Value Then
                 SetValue(AudioFileProperty, Value)
-                ' While a load is running, the new path is stored but no new load starts.
-                If Not IsInitializing Then
-                    InitializeWaveFormThread()
-                End If
             End If
         End Set
     End Property
+
+    ''' <summary>
+    ''' Runs for a binding as well as the setter. Before Loaded, the load waits for Loaded.
+    ''' </summary>
+    Private Shared Sub AudioFileChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
+        Dim MyControl As WaveFormControl = d
+        ' While a load is running, the new path is stored but no new load starts.
+        If MyControl.IsLoaded AndAlso Not MyControl.IsInitializing Then
+            MyControl.InitializeWaveFormThread()
+        End If
+    End Sub
 
     Public Sub New()
         InitializeComponent()
@@ -72,11 +79,12 @@ Public Class WaveFormControl
         'If it is already running on another thread, don't bother starting a new process:
         If IsInitializing Then Exit Sub
 
+        Dim Reader As AudioFileReader = Nothing
         Try
             IsInitializing = True
             Dim ClearC As New ClearCanvasDelegate(AddressOf Me.ClearCanvas)
             Dispatcher.Invoke(ClearC)
-            Dim Reader As New AudioFileReader(Audio)
+            Reader = New AudioFileReader(Audio)
             Dim myAggregator As New SampleAggregator(Reader)
 
             ' One line per SampleRate / WaveFormResolution values; at 44100 Hz and a resolution of
@@ -113,6 +121,8 @@ Public Class WaveFormControl
             Dim RevealError As New RevealErrorDelegate(AddressOf Me.RevealError)
             Dispatcher.Invoke(RevealError, ex.Message)
             IsInitializing = False
+        Finally
+            If Reader IsNot Nothing Then Reader.Dispose()
         End Try
 
     End Sub

@@ -8,7 +8,7 @@ Public Class TimeSpanIncrementer
 
 #Region "Dependency Properties"
     Public Shared ReadOnly ValueProperty As DependencyProperty = DependencyProperty.Register("Value", GetType(TimeSpan), GetType(TimeSpanIncrementer), New PropertyMetadata(New TimeSpan(0)))
-    Public Shared ReadOnly MaxValueProperty As DependencyProperty = DependencyProperty.Register("MaxValue", GetType(TimeSpan), GetType(TimeSpanIncrementer), New PropertyMetadata(Nothing))
+    Public Shared ReadOnly MaxValueProperty As DependencyProperty = DependencyProperty.Register("MaxValue", GetType(TimeSpan), GetType(TimeSpanIncrementer), New PropertyMetadata(TimeSpan.MaxValue))
     Public Shared ReadOnly MinValueProperty As DependencyProperty = DependencyProperty.Register("MinValue", GetType(TimeSpan), GetType(TimeSpanIncrementer), New PropertyMetadata(New TimeSpan(0)))
     Public Shared ReadOnly TimeHoursProperty As DependencyProperty = DependencyProperty.Register("TimeHours", GetType(Integer), GetType(TimeSpanIncrementer), New PropertyMetadata(0))
     Public Shared ReadOnly TimeMinutesProperty As DependencyProperty = DependencyProperty.Register("TimeMinutes", GetType(Integer), GetType(TimeSpanIncrementer), New PropertyMetadata(0))
@@ -22,8 +22,8 @@ Public Class TimeSpanIncrementer
 
 #Region "Dependency Property Accessors"
     ''' <summary>
-    ''' Value, MaxValue and MinValue return Nothing when unset, which for a TimeSpan is
-    ''' TimeSpan.Zero.
+    ''' Value and MinValue return Nothing when unset, which for a TimeSpan is TimeSpan.Zero. An
+    ''' unset MaxValue is TimeSpan.MaxValue, so it sets no limit.
     ''' </summary>
     Public Property Value As TimeSpan
         Get
@@ -39,8 +39,6 @@ Public Class TimeSpanIncrementer
 
             ' XAML and bindings set the property through SetValue directly and skip this setter,
             ' so the clamping below applies only to assignments made in code.
-            CheckValue()
-
             If value > MaxValue Then
                 value = MaxValue
             ElseIf value < MinValue Then
@@ -48,9 +46,10 @@ Public Class TimeSpanIncrementer
             End If
 
             SetValue(ValueProperty, value)
+            CheckValue()
 
-            ' TimeSpan.Hours leaves out whole days, so a 25-hour value shows 01 in the hours box.
-            If Not TimeHours = value.Hours Then TimeHours = value.Hours
+            ' Whole days are counted into the hours, so a 25-hour value shows 25 in the hours box.
+            If Not TimeHours = value.Days * 24 + value.Hours Then TimeHours = value.Days * 24 + value.Hours
             If Not TimeMinutes = value.Minutes Then TimeMinutes = value.Minutes
             If Not TimeSeconds = value.Seconds Then TimeSeconds = value.Seconds
             If Not TimeTenths = value.Milliseconds Then TimeTenths = value.Milliseconds
@@ -202,7 +201,7 @@ Public Class TimeSpanIncrementer
         CheckValue()
 
         ' initial binding to different properties
-        If Not TimeHours = Value.Hours Then TimeHours = Value.Hours
+        If Not TimeHours = Value.Days * 24 + Value.Hours Then TimeHours = Value.Days * 24 + Value.Hours
         If Not TimeMinutes = Value.Minutes Then TimeMinutes = Value.Minutes
         If Not TimeSeconds = Value.Seconds Then TimeSeconds = Value.Seconds
         If Not TimeTenths = Value.Milliseconds Then TimeTenths = Value.Milliseconds
@@ -343,11 +342,11 @@ Public Class TimeSpanIncrementer
     End Sub
 
     ''' <summary>
-    ''' The typed text is committed only once it fills MaxLength. A single digit such as "5" waits
-    ''' for a second one.
+    ''' The typed text is committed only once it fills MaxLength with digits. A single digit such
+    ''' as "5" waits for a second one.
     ''' </summary>
     Private Sub Hours_KeyDown(sender As Object, e As Input.KeyEventArgs) Handles Hours.KeyUp
-        If Hours.Text.Length = 2 Then
+        If Hours.Text Like "##" Then
             ' VB converts the text to Integer implicitly, e.g. "07" gives 7.
             TimeHours = Hours.Text
             Value = New TimeSpan(0, TimeHours, TimeMinutes, TimeSeconds, TimeTenths)
@@ -355,7 +354,7 @@ Public Class TimeSpanIncrementer
     End Sub
 
     Private Sub Minutes_KeyDown(sender As Object, e As Input.KeyEventArgs) Handles Minutes.KeyUp
-        If Minutes.Text.Length = 2 Then
+        If Minutes.Text Like "##" Then
             ' "75" carries into the hours through the TimeMinutes setter, giving 01:15.
             TimeMinutes = Minutes.Text
             Value = New TimeSpan(0, TimeHours, TimeMinutes, TimeSeconds, TimeTenths)
@@ -363,14 +362,14 @@ Public Class TimeSpanIncrementer
     End Sub
 
     Private Sub Seconds_KeyDown(sender As Object, e As Input.KeyEventArgs) Handles Seconds.KeyUp
-        If Seconds.Text.Length = 2 Then
+        If Seconds.Text Like "##" Then
             TimeSeconds = Seconds.Text
             Value = New TimeSpan(0, TimeHours, TimeMinutes, TimeSeconds, TimeTenths)
         End If
     End Sub
 
     Private Sub Tenths_KeyDown(sender As Object, e As Input.KeyEventArgs) Handles Tenths.KeyUp
-        If Tenths.Text.Length = 3 Then
+        If Tenths.Text Like "###" Then
             ' Three digits are needed here, e.g. "050" for 50 milliseconds.
             TimeTenths = Tenths.Text
             Value = New TimeSpan(0, TimeHours, TimeMinutes, TimeSeconds, TimeTenths)

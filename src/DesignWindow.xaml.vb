@@ -664,11 +664,12 @@ Partial Public Class DesignWindow
     End Sub
 
     Private Sub DesignWindow_PreviewKeyDown(sender As System.Object, e As System.Windows.Input.KeyEventArgs) Handles Me.PreviewKeyDown
-        ' Space triggers Go only in show mode. e.Handled is not set, so the key still reaches the
+        ' Space triggers Go only in show mode. e.Handled is set, so the key does not also reach the
         ' focused control.
         If e.Key = Key.Space AndAlso IsInShowMode Then
             ' Nothing is passed as the event args; Go_Button_Click does not read them.
             Me.Go_Button_Click(Me, Nothing)
+            e.Handled = True
         End If
     End Sub
 

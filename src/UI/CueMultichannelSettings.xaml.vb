@@ -75,11 +75,12 @@ Public Class CueMultiChannelSettings
                 CueProperty = Cue
                 IsAudioCue = True
             Case GetType(Cues.Transport)
+                CueProperty = Cue
                 IsTransportCue = True
         End Select
 
         ' Set Checkboxes
-        If CType(Cue, Cues.Audio).ChannelsList IsNot Nothing AndAlso CType(Cue, Cues.Audio).ChannelsList.Count >= 4 Then
+        If IsAudioCue AndAlso CType(Cue, Cues.Audio).ChannelsList IsNot Nothing AndAlso CType(Cue, Cues.Audio).ChannelsList.Count >= 4 Then
             ' Checkboxes map by list index: 0 is 1/2, 1 is 3/4, 2 is 5/6 and 3 is 7/8. A list with
             ' fewer than four entries uses the show defaults instead.
             ce_01.IsChecked = CType(CueProperty, Cues.Audio).ChannelsList(0).IsEnabled
@@ -105,6 +106,12 @@ Public Class CueMultiChannelSettings
     End Sub
 
     Private Sub SaveButton_Click(sender As Object, e As RoutedEventArgs) Handles SaveButton.Click
+
+        ' Only an audio cue has channels; any other cue is closed unchanged.
+        If Not TypeOf CueProperty Is Cues.Audio Then
+            Me.Close()
+            Exit Sub
+        End If
 
         ' Save always rebuilds exactly four entries in index order and discards the previous list.
         CType(CueProperty, Cues.Audio).ChannelsList = new List(of Audio.Devices.DeviceChannel)

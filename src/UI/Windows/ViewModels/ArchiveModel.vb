@@ -236,10 +236,17 @@ Public Class ArchiveModel
                                             Where c.GetType Is GetType(Cues.Audio)
                                             Select c
 
-                    ' A part counts as present when its unescaped path contains the cue's
-                    ' FileName, so audio already archived is not copied again.
+                    ' A part counts as present when its unescaped path is "\AudioFiles\" plus the
+                    ' cue's FileName, so audio already archived is not copied again.
                     If (From p As PackagePart In Pack.GetParts()
-                        Where System.Uri.UnescapeDataString(p.Uri.OriginalString).Replace("/", "\").Contains(cue.FileName)).Count < 1 Then 'The audio file exists in the show file but does not exist in the archive, Copy to archive
+                        Where System.Uri.UnescapeDataString(p.Uri.OriginalString).Replace("/", "\") = "\AudioFiles\" & cue.FileName).Count < 1 Then 'The audio file exists in the show file but does not exist in the archive, Copy to archive
+
+                        ' A file missing from disk is listed and skipped; the rest is still archived.
+                        If Not IO.File.Exists(cue.FileName) Then
+                            AddMissingFile(cue.FileName)
+                            AddDetail("Missing audio file: " & cue.FileName & " was not placed in cue archive.")
+                            Continue For
+                        End If
 
                         CreateAudioFilePart(Pack, cue.FileName)
                         AddDetail("Placed audio file: " & cue.FileName & " in cue archive.")
@@ -268,7 +275,9 @@ Public Class ArchiveModel
         ' The "ShowFile\" prefix is what the update path searches for to find and replace this
         ' part.
         Dim showFilePart As ZipPackagePart = pack.CreatePart(PackUriHelper.CreatePartUri(New Uri("ShowFile\" & My.Application.Show.ShowFile.Name, UriKind.Relative)), "application/octet-stream")
-        CopyStream(New StreamReader(My.Application.Show.ShowFile.Path & "/" & My.Application.Show.ShowFile.Name).BaseStream, showFilePart.GetStream())
+        Using showFileReader As New StreamReader(My.Application.Show.ShowFile.Path & "/" & My.Application.Show.ShowFile.Name)
+            CopyStream(showFileReader.BaseStream, showFilePart.GetStream())
+        End Using
         Return showFilePart
 
     End Function
@@ -278,7 +287,9 @@ Public Class ArchiveModel
         ' The part name is "AudioFiles\" plus the cue's path, which the prefix strip above
         ' reverses.
         Dim AudioFilePart As ZipPackagePart = pack.CreatePart(PackUriHelper.CreatePartUri(New Uri("AudioFiles\" & FilePath, UriKind.Relative)), "application/octet-stream")
-        CopyStream(New StreamReader(FilePath).BaseStream, AudioFilePart.GetStream())
+        Using audioReader As New StreamReader(FilePath)
+            CopyStream(audioReader.BaseStream, AudioFilePart.GetStream())
+        End Using
         Return AudioFilePart
 
     End Function

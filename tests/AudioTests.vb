@@ -141,6 +141,19 @@ Public Class LoopingWaveFileReaderTests
 
 End Class
 
+Public Class LoopingMediaFoundationReaderTests
+
+    <Fact>
+    Public Sub ReadFailsWhenTheSourceCannotBeRead()
+        ' No source reader was ever made, so every read from the source throws.
+        Dim reader As LoopingMediaFoundationReader = DirectCast(Runtime.CompilerServices.RuntimeHelpers.GetUninitializedObject(GetType(LoopingMediaFoundationReader)), LoopingMediaFoundationReader)
+        Dim buffer(15) As Byte
+        Dim read As Task(Of Integer) = Task.Run(Function() reader.Read(buffer, 0, 16))
+        Assert.Throws(Of AggregateException)(Sub() read.Wait(5000))
+    End Sub
+
+End Class
+
 Public Class LoopingAiffFileReaderTests
 
     ''' <summary>

@@ -277,7 +277,7 @@ Partial Public Class ShowFile
             RaisePropertyChanged("CueListCollection")
             My.Application.Show.Console.SendMessage("A cue was added to the project.", True)
         Else
-            If CueList.Contains(cue) Then
+            If CueList.Contains(cue.Number) Then
                 If MsgBox("A cue with this number already exists. Do you want to increment this number by .1 and retry?",
                           MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                     cue.Number = CDbl(CDec(cue.Number) + 0.1D)

@@ -702,9 +702,8 @@ Namespace Audio
                     End If
                     totalBytesRead += bytesRead
                 Catch
-                    ' A failed read ends this call with what was read so far, as the end of the
-                    ' stream does.
-                    Exit While
+                    ' A failed read is raised to the output, not retried forever.
+                    Throw
                 End Try
 
             End While

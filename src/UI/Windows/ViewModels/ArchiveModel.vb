@@ -242,9 +242,12 @@ Public Class ArchiveModel
                         Where System.Uri.UnescapeDataString(p.Uri.OriginalString).Replace("/", "\") = "\AudioFiles\" & cue.FileName).Count < 1 Then 'The audio file exists in the show file but does not exist in the archive, Copy to archive
 
                         ' A file missing from disk is listed and skipped; the rest is still archived.
+                        ' A cue with no file chosen has nothing to archive.
                         If Not IO.File.Exists(cue.FileName) Then
-                            AddMissingFile(cue.FileName)
-                            AddDetail("Missing audio file: " & cue.FileName & " was not placed in cue archive.")
+                            If cue.FileName <> "" Then
+                                AddMissingFile(cue.FileName)
+                                AddDetail("Missing audio file: " & cue.FileName & " was not placed in cue archive.")
+                            End If
                             Continue For
                         End If
 

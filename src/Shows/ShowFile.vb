@@ -215,6 +215,7 @@ Partial Public Class ShowFile
                             'Close the filestream
                             ssFileStream.Close()
                         Catch ex As Exception
+                            ssFileStream.Close()
                             IsSaved = False
                             My.Application.Show.Console.SendMessage("An error occurred when saving the show file." & vbNewLine & vbTab & ex.Message, True)
                             Exit Sub

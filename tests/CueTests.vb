@@ -8,7 +8,7 @@ Public Class CueTests
     ''' A cue as a loaded show gives it back: no constructor and no field initializers, which read
     ''' My.Settings.
     ''' </summary>
-    Private Shared Function Loaded(Of T As CueBase)(number As Double) As T
+    Friend Shared Function Loaded(Of T As CueBase)(number As Double) As T
         Dim cue As T = CType(RuntimeHelpers.GetUninitializedObject(GetType(T)), T)
         cue.Number = number
         Return cue

@@ -66,8 +66,7 @@ Friend Class TestCue
     Inherits CueBase
 
     Public Shared Function Make(number As Double, status As CueStatus) As TestCue
-        Dim cue As TestCue = Runtime.CompilerServices.RuntimeHelpers.GetUninitializedObject(GetType(TestCue))
-        cue.Number = number
+        Dim cue As TestCue = CueTests.Loaded(Of TestCue)(number)
         cue.Status = status
         Return cue
     End Function

@@ -103,7 +103,7 @@ Namespace Shows
 
       Private Shared ReadOnly ShowTypes As Type() = {GetType(ShowFile), GetType(Collections.CueList), GetType(CueBase),
         GetType(Cues.Audio), GetType(Stack), GetType(Transport), GetType(DeviceChannel), GetType(DeviceChannelType),
-        GetType(CueActions), GetType(TransportActions), GetType(TimeSpan), GetType(List(Of )), GetType(IList(Of )),
+        GetType(CueActions), GetType(TransportActions), GetType(TimeSpan), GetType(List(Of )),
         GetType(ObjectModel.ObservableCollection(Of )),
         GetType(ObjectModel.ObservableCollection(Of )).GetNestedType("SimpleMonitor", Reflection.BindingFlags.NonPublic)}
 

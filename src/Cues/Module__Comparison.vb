@@ -1,2 +1,0 @@
-Namespace Cues
-End Namespace

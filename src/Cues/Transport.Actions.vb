@@ -11,7 +11,7 @@ Partial Public Class Transport : Inherits CueBase
     ''' <summary>
     ''' Marks the cue Active, runs one action, then returns it to Standby and processes auto-start.
     ''' </summary>
-    Private Async Sub take() Handles Me.StartCueEvent
+    Private Async Sub StartTransportCueAsync() Handles Me.StartCueEvent
 
         Me.Status = CueStatus.Active
 
@@ -115,7 +115,7 @@ Partial Public Class Transport : Inherits CueBase
     ''' </summary>
     <System.Runtime.Serialization.OnDeserialized()>
     Private Sub JoinHandlersOnDeserialized(context As System.Runtime.Serialization.StreamingContext)
-        AddHandler Me.StartCueEvent, AddressOf take
+        AddHandler Me.StartCueEvent, AddressOf StartTransportCueAsync
     End Sub
 
 End Class

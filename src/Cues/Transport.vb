@@ -120,7 +120,7 @@ Partial Public Class Transport : Inherits CueBase
     End Property
 
     Public Overrides Sub Start()
-        ' The action runs in take, in the newer half of this class.
+        ' The action runs in StartTransportCueAsync, in the newer half of this class.
         RaiseStartCueEvent()
     End Sub
 

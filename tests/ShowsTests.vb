@@ -82,7 +82,7 @@ Friend Class TestCue
     Public Overrides Sub Start()
     End Sub
 
-    Public Overrides Sub [Stop](Optional Bool As Boolean = True)
+    Public Overrides Sub [Stop](Optional UseFade As Boolean = True)
     End Sub
 
 End Class

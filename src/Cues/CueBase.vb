@@ -27,7 +27,7 @@ Public MustInherit Class CueBase : Implements INotifyPropertyChanged, IComparer,
     Public MustOverride Overrides Function ToString() As String
     Public MustOverride Sub Standby()
     Public MustOverride Sub Start()
-    Public MustOverride Sub [Stop](Optional Bool As Boolean = True)
+    Public MustOverride Sub [Stop](Optional UseFade As Boolean = True)
 
 
     ''' <summary>

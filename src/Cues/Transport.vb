@@ -131,7 +131,7 @@ Partial Public Class Transport : Inherits CueBase
     ''' <summary>
     ''' There is nothing to stop, so the fade flag is ignored.
     ''' </summary>
-    Public Overrides Sub [Stop](Optional Bool As Boolean = True)
+    Public Overrides Sub [Stop](Optional UseFade As Boolean = True)
         Status = CueStatus.Standby
     End Sub
 End Class

@@ -24,7 +24,7 @@ Public Class Archiving
     ''' is closed, then it is rotated to ".bkup" and the temp file takes its name.
     ''' </summary>
     Public Shared Function CreateOrUpdateArchive(FilePath As String, Optional DeleteUnusedAudioFiles As Boolean = False) As Result
-        Dim rslt As New Result
+        Dim archiveResult As New Result
         Dim audiopackparts As List(Of PackagePart)
         Try
             'close the connection to the currently open .pack file
@@ -61,7 +61,7 @@ Public Class Archiving
                             ' rest, with slashes turned to backslashes, must equal a cue's
                             ' FileName exactly, including case.
                             If My.Application.Show.ShowFile.CueList.GetAudioCues.Where(Function(i) i.FileName = relativePath).Count < 1 Then
-                                rslt.UnusedFileList.Add(relativePath)
+                                archiveResult.UnusedFileList.Add(relativePath)
                             End If
                         End If
                     Next
@@ -75,14 +75,14 @@ Public Class Archiving
                         If FileIO.FileSystem.FileExists(c.FileName) Then
                             CreateAudioFilePart(pack, c.FileName)
                         Else
-                            rslt.MissingFileList.Add(c.FileName)
+                            archiveResult.MissingFileList.Add(c.FileName)
                         End If
                     End If
                 Next
-                If rslt.MissingFileList.Count > 0 Then
-                    If MsgBox($"There {If(rslt.MissingFileList.Count = 1, $"was {rslt.MissingFileList.Count} audio file", $"were {rslt.MissingFileList.Count} audio files ")} that could not be found in the archive. Do you want to locate {If(rslt.MissingFileList.Count = 1, "it", "them")} now?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
+                If archiveResult.MissingFileList.Count > 0 Then
+                    If MsgBox($"There {If(archiveResult.MissingFileList.Count = 1, $"was {archiveResult.MissingFileList.Count} audio file", $"were {archiveResult.MissingFileList.Count} audio files ")} that could not be found in the archive. Do you want to locate {If(archiveResult.MissingFileList.Count = 1, "it", "them")} now?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                         ' Distinct asks only once for a file that several cues reference.
-                        For Each file In rslt.MissingFileList.Distinct
+                        For Each file In archiveResult.MissingFileList.Distinct
                             Dim update As New Microsoft.Win32.OpenFileDialog
                             update.CheckFileExists = True
                             update.CheckPathExists = True
@@ -115,9 +115,9 @@ Public Class Archiving
                 End If
                 ' This list is only filled when DeleteUnusedAudioFiles is False. When it is True,
                 ' unused parts were already deleted without asking.
-                If rslt.UnusedFileList.Count > 0 Then
-                    If MsgBox("There are " & rslt.UnusedFileList.Count & " audio files in the archive that are not referenced by any cues. Do you want to delete them?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
-                        For Each file In rslt.UnusedFileList
+                If archiveResult.UnusedFileList.Count > 0 Then
+                    If MsgBox("There are " & archiveResult.UnusedFileList.Count & " audio files in the archive that are not referenced by any cues. Do you want to delete them?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
+                        For Each file In archiveResult.UnusedFileList
                             DeleteAudioFile(pack, file)
                         Next
                     End If
@@ -141,7 +141,7 @@ Public Class Archiving
                 FileIO.FileSystem.DeleteFile($"{FilePath}.bkup")
             End If
             ' Reached only after the temp file has become the archive.
-            rslt.SaveResult = True
+            archiveResult.SaveResult = True
         Catch ex As Exception
             My.Application.Show.Console.SendMessage("ERROR: Couldn't create the  cue archive. Please try again!", ex, True)
             MsgBox("ERROR: Couldn't create the cue archive. Please try again!", MsgBoxStyle.Critical)
@@ -151,9 +151,9 @@ Public Class Archiving
                 File.Delete(FilePath)
             End If
             If File.Exists(FilePath & ".temp") Then FileIO.FileSystem.DeleteFile(FilePath & ".temp")
-            rslt.SaveResult = False
+            archiveResult.SaveResult = False
         End Try
-        Return rslt
+        Return archiveResult
     End Function
 
     ''' <summary>
@@ -243,12 +243,12 @@ Public Class Archiving
     ''' throws.
     ''' </summary>
     Private Shared Function CreateShowFilePart(pack As ZipPackage) As ZipPackagePart
-        Dim cppu As Uri = PackUriHelper.CreatePartUri(New System.Uri("ShowFile\" & My.Application.Show.ShowFile.Name, UriKind.Relative))
+        Dim showFilePartUri As Uri = PackUriHelper.CreatePartUri(New System.Uri("ShowFile\" & My.Application.Show.ShowFile.Name, UriKind.Relative))
         Dim pp As ZipPackagePart
-        If Not pack.PartExists(cppu) Then
-            pp = pack.CreatePart(cppu, "application/octet-stream")
+        If Not pack.PartExists(showFilePartUri) Then
+            pp = pack.CreatePart(showFilePartUri, "application/octet-stream")
         Else
-            pp = pack.GetPart(cppu)
+            pp = pack.GetPart(showFilePartUri)
         End If
         'get the current contents of the cuelist
         Dim showfilepath As String = My.Application.Show.ShowFile.Path & "\" & My.Application.Show.ShowFile.Name
@@ -267,12 +267,12 @@ Public Class Archiving
     ''' Reuses an existing part with the same URI instead of creating a second one.
     ''' </summary>
     Private Shared Function CreateAudioFilePart(pack As ZipPackage, FilePath As String) As ZipPackagePart
-        Dim filetobekeptPartUri As Uri = PackUriHelper.CreatePartUri(New System.Uri("AudioFiles\" & FilePath, UriKind.Relative))
+        Dim audioPartUri As Uri = PackUriHelper.CreatePartUri(New System.Uri("AudioFiles\" & FilePath, UriKind.Relative))
         Dim ap As ZipPackagePart
-        If Not pack.PartExists(filetobekeptPartUri) Then
-            ap = pack.CreatePart(filetobekeptPartUri, "application/octet-stream")
+        If Not pack.PartExists(audioPartUri) Then
+            ap = pack.CreatePart(audioPartUri, "application/octet-stream")
         Else
-            ap = pack.GetPart(filetobekeptPartUri)
+            ap = pack.GetPart(audioPartUri)
         End If
         CopyStream(New StreamReader(FilePath).BaseStream, ap.GetStream)
         Return ap

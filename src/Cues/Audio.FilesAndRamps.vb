@@ -9,7 +9,6 @@ Partial Public Class Audio : Inherits CueBase
     Private Async Sub OnSelected() Handles Me.Selected
 
         Dim audiopathway As New Microsoft.Win32.OpenFileDialog
-        Dim pathway As String
 
         audiopathway.CheckFileExists = True
         audiopathway.CheckPathExists = True
@@ -18,8 +17,6 @@ Partial Public Class Audio : Inherits CueBase
         audiopathway.Multiselect = False
         ' The dialog result is ignored. A cancelled dialog leaves FileName empty.
         audiopathway.ShowDialog()
-
-        pathway = audiopathway.FileName
 
         ' An empty selection keeps any file the cue already had instead of clearing it.
         If audiopathway.FileName IsNot Nothing AndAlso audiopathway.FileName <> "" Then
@@ -33,8 +30,6 @@ Partial Public Class Audio : Inherits CueBase
             My.Application.Show.Console.SendMessage("Audio Cue File Not Loaded Properly.", Nothing, True)
             Exit Sub
         End If
-
-        pathway = Nothing
 
         Await Me.FindTotalTimeAsync()
         My.Application.Show.Console.SendMessage("Cue Audio File Loaded", Nothing, True)

@@ -89,7 +89,6 @@ Namespace Cues.Helpers
                     End If
                     For Each c In list
                         If c.GetType = GetType(Audio) Then
-                            Dim ca As Audio = c
                             If dialog.TransportNotes.IsChecked Then
                                 c.Description = cue.Description
                             End If

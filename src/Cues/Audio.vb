@@ -244,8 +244,7 @@ Partial Public Class Audio : Inherits CueBase
                     TotalTimeTemp.Dispose()
                     Return TotalTimeProperty
                 Else
-                    Dim x As New TimeSpan(0)
-                    Return x
+                    Return New TimeSpan(0)
                 End If
 
             End If

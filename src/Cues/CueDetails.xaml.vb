@@ -43,8 +43,7 @@ Partial Public Class CueDetails : Inherits System.Windows.Window
     End Property
     Public Sub New()
         InitializeComponent()
-        Dim AudioCue As New Audio
-        CueProperty = AudioCue
+        CueProperty = New Audio
         IsAudioCue = True
         RaisePropertyChanged("Cue")
     End Sub

@@ -9,7 +9,7 @@ Public Class TransportCueActionToSelectionConverter : Implements IValueConverter
 
             ' Index 1 pairs with StopAllActiveCues in ConvertBack. Any other value, and any
             ' failure, selects index 0.
-            If CType(value, Integer) = 1 Then
+            If CType(value, Integer) = TransportActions.StopAllActiveCues Then
                 Return 1
             Else
                 Return 0

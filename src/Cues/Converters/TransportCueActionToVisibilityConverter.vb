@@ -11,7 +11,7 @@ Public Class TransportCueActionToVisibilityConverter : Implements IValueConverte
         Try
             ' A value of 1 hides the element. Hidden keeps its layout space, while every other
             ' value or a failed conversion leaves it visible.
-            If CType(value, Integer) = 1 Then
+            If CType(value, Integer) = TransportActions.StopAllActiveCues Then
                 Return Visibility.Hidden
             Else
                 Return Visibility.Visible
@@ -26,7 +26,7 @@ Public Class TransportCueActionToVisibilityConverter : Implements IValueConverte
         Try
             ' Visibility is Visible=0, Hidden=1, Collapsed=2. Any hidden or collapsed state maps
             ' back to StopAllActiveCues.
-            If CType(value, Byte) = 2 OrElse CType(value, Byte) = 1 Then
+            If CType(value, Byte) = Visibility.Collapsed OrElse CType(value, Byte) = Visibility.Hidden Then
                 Return TransportActions.StopAllActiveCues
             Else
                 Return TransportActions.StopSpecificCue

@@ -182,9 +182,9 @@ Namespace Collections
                 ' Comparing with the maximum only detects the last position when the list is
                 ' sorted, so the position is checked too.
                 If Not q.FullNumber = Me.Max.FullNumber AndAlso Me.IndexOf(q) < Me.Count - 1 Then
-                    Dim r As CueBase = Me(Me.IndexOf(q) + 1)
-                    If r.Status = CueStatus.Standby Then
-                        r.Status = CueStatus.Cued
+                    Dim nextCue As CueBase = Me(Me.IndexOf(q) + 1)
+                    If nextCue.Status = CueStatus.Standby Then
+                        nextCue.Status = CueStatus.Cued
                     Else
                         q.Start()
                         Exit Sub
@@ -196,7 +196,7 @@ Namespace Collections
                                                ' raises the event. The handler then removes itself,
                                                ' so it fires only once.
                                                My.Application.Dispatcher.Invoke(Sub()
-                                                                                    StartCue(r)
+                                                                                    StartCue(nextCue)
                                                                                 End Sub)
                                                RemoveHandler q.StartTransportAction, TransportHandler
                                            End Sub
@@ -204,12 +204,12 @@ Namespace Collections
                         q.Start()
                     ElseIf q.TransportAction = CueActions.Next Then
                         q.Start()
-                        StartCue(r)
+                        StartCue(nextCue)
                     ElseIf q.TransportAction = CueActions.Pause Then
                         Dim TransportHandler As CueBase.StartTransportActionEventHandler = Nothing
                         TransportHandler = Sub()
                                                My.Application.Dispatcher.Invoke(Sub()
-                                                                                    StartCue(r)
+                                                                                    StartCue(nextCue)
                                                                                 End Sub)
                                                RemoveHandler q.StartTransportAction, TransportHandler
                                            End Sub

@@ -100,7 +100,7 @@ Namespace Cues.Helpers
                             End If
 
                         ElseIf c.GetType = GetType(Transport) Then
-                            Dim cons As Transport = c
+                            Dim ct As Transport = c
                             If dialog.TransportNotes.IsChecked Then
                                 c.Description = cue.Description
                             End If
@@ -112,10 +112,10 @@ Namespace Cues.Helpers
                             End If
                             ' Action and target cue are copied only from one Transport to another.
                             If dialog.CueAction.IsChecked Then
-                                cons.Action = DirectCast(cue, Transport).Action
+                                ct.Action = DirectCast(cue, Transport).Action
                             End If
                             If dialog.TargetCue.IsChecked Then
-                                cons.TargetCue = DirectCast(cue, Transport).TargetCue
+                                ct.TargetCue = DirectCast(cue, Transport).TargetCue
                             End If
 
                         ElseIf c.GetType = GetType(Stack) Then

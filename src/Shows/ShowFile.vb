@@ -341,14 +341,14 @@ Partial Public Class ShowFile
     ''' Returns the most recent cue that was active or was started to be active.
     ''' </summary>
     Public Function LastActiveCue() As Cues.CueBase
-        Dim AudioCues As New List(Of Cues.CueBase)
+        Dim ActiveCueList As New List(Of Cues.CueBase)
         For Each Cue In CueList
             If Cue.Status = CueStatus.Active Then
-                AudioCues.Add(Cue)
+                ActiveCueList.Add(Cue)
             End If
         Next
-        If AudioCues.Count > 0 Then
-            Return AudioCues(AudioCues.Count - 1)
+        If ActiveCueList.Count > 0 Then
+            Return ActiveCueList(ActiveCueList.Count - 1)
         End If
         Return Nothing
     End Function

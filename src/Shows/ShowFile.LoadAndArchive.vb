@@ -32,16 +32,16 @@ Namespace Shows
           obj = formatter.Deserialize(fs)
         End Using
         Dim sFile As New FileInfo(FileName)
-        Dim saved As Boolean = False
+        Dim locationChanged As Boolean = False
         If obj.Path <> sFile.DirectoryName Then
           obj.Path = sFile.DirectoryName
-          saved = True
+          locationChanged = True
         End If
         If obj.Name <> sFile.Name Then
           obj.Name = sFile.Name
-          saved = True
+          locationChanged = True
         End If
-        If saved = True Then
+        If locationChanged = True Then
           obj.Save(False)
         End If
 

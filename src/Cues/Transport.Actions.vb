@@ -37,9 +37,9 @@ Partial Public Class Transport : Inherits CueBase
             If Me.TargetCue > 0 Then
                 Try
                     My.Application.Show.Console.SendMessage("Transport Cue #" & Me.Number & " is attempting to start the Cue #" & Me.TargetCue, Nothing, True)
-                    Dim ts As CueList = My.Application.Show.ShowFile.CueList.FindCuesList(Me.FullNumber)
-                    If ts IsNot Nothing Then
-                        ts.StartCue(ts.FindCueByNumber(Me.TargetCue))
+                    Dim ownList As CueList = My.Application.Show.ShowFile.CueList.FindCuesList(Me.FullNumber)
+                    If ownList IsNot Nothing Then
+                        ownList.StartCue(ownList.FindCueByNumber(Me.TargetCue))
                     End If
                 Catch ex As Exception
                     My.Application.Show.Console.SendMessage("Transport Cue #" & Me.Number & " could not start the cue #" & Me.TargetCue, ex, True)

@@ -61,9 +61,9 @@ Partial Public Class Audio : Inherits CueBase
         open.Title = "Select a group of audio files to add as Audio Cues."
         open.Multiselect = True
         If open.ShowDialog = False Then Return AudioList
-        For Each opentext In open.FileNames
+        For Each filePath In open.FileNames
             Dim newaudio As New Audio(ParentCueNumber)
-            newaudio.FileName = opentext
+            newaudio.FileName = filePath
             Await newaudio.FindTotalTimeAsync()
             AudioList.Add(newaudio)
         Next

@@ -449,12 +449,12 @@ Partial Public Class Audio : Inherits CueBase
         open.Title = "Select a group of audio files to add as Audio Cues."
         open.Multiselect = True
         If open.ShowDialog = False Then Return Nothing
-        For Each opentext In open.FileNames
+        For Each filePath In open.FileNames
             ' Empty entries are skipped, so no cue is created without a file.
-            If opentext = "" Then Continue For
+            If filePath = "" Then Continue For
             Dim newaudio As New Audio
-            newaudio.FileName = opentext
-            Dim AudioFileOnDispose As New MediaFoundationReader(opentext)
+            newaudio.FileName = filePath
+            Dim AudioFileOnDispose As New MediaFoundationReader(filePath)
             newaudio.TotalTimeProperty = AudioFileOnDispose.TotalTime
             AudioFileOnDispose.Dispose()
             AudioList.Add(newaudio)

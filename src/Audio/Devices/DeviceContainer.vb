@@ -1,2 +1,0 @@
-Namespace Audio.Devices
-End Namespace

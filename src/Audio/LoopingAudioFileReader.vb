@@ -160,16 +160,16 @@ Public Class LoopingAudioFileReader
             End If
 
             Dim Stream As New IO.MemoryStream 'Create a memory stream
-            Dim TPLpak As System.IO.Packaging.ZipPackage = My.Application.Show.GetPack ' Get the zip package
+            Dim package As System.IO.Packaging.ZipPackage = My.Application.Show.GetPack ' Get the zip package
             Dim zipPath As Uri = Shows.Archiving.GetAudioUri(fileName) ' get the path to the audio file
             ' If the part is missing or GetPart gives Nothing, fall back to fileName on disk.
-            If TPLpak.PartExists(zipPath) Then
+            If package.PartExists(zipPath) Then
                 ' Check and see if our audio file exists in the zip package, if it does, lets get it copied into
                 ' a memory stream for NAudio or a temp file if the filetype is not supported by NAudio.
-                Dim temp As System.IO.Packaging.ZipPackagePart = DirectCast(TPLpak.GetPart(Shows.Archiving.GetAudioUri(fileName)), System.IO.Packaging.ZipPackagePart)
-                If temp IsNot Nothing Then
+                Dim audioPart As System.IO.Packaging.ZipPackagePart = DirectCast(package.GetPart(Shows.Archiving.GetAudioUri(fileName)), System.IO.Packaging.ZipPackagePart)
+                If audioPart IsNot Nothing Then
                     If ReaderType = AudioFileReaders.Aiff OrElse ReaderType = AudioFileReaders.Wave OrElse ReaderType = AudioFileReaders.Mp3 Then
-                        Using partStream As IO.Stream = temp.GetStream
+                        Using partStream As IO.Stream = audioPart.GetStream
                             partStream.CopyTo(Stream)
                         End Using
                         Stream.Flush()
@@ -181,7 +181,7 @@ Public Class LoopingAudioFileReader
                         Stream.Position = 0
 
                         'For other filetypes Naudio doesn't support
-                        Using partStream As IO.Stream = temp.GetStream
+                        Using partStream As IO.Stream = audioPart.GetStream
                             partStream.CopyTo(Stream)
                         End Using
 

@@ -39,7 +39,7 @@ Public Class LoopingAudioFileReader
     ''' <summary>
     ''' Forwards the inner reader's event. The sender is the inner reader, not this wrapper.
     ''' </summary>
-    Private Sub PropogateDoRead(sender As Object, e As EventArgs)
+    Private Sub PropagateDoRead(sender As Object, e As EventArgs)
 
         RaiseEvent DoRead(sender, e)
 
@@ -233,7 +233,7 @@ Public Class LoopingAudioFileReader
         If fileName.EndsWith(".wav", StringComparison.OrdinalIgnoreCase) Then
             ReaderType = AudioFileReaders.Wave
             readerStream = New LoopingWaveFileReader(fileName)
-            AddHandler DirectCast(readerStream, LoopingWaveFileReader).DoRead, AddressOf PropogateDoRead
+            AddHandler DirectCast(readerStream, LoopingWaveFileReader).DoRead, AddressOf PropagateDoRead
 
             ' Encodings other than PCM and float are decoded to PCM. The block-align wrapper lets
             ' reads and seeks fall off block boundaries. After this, readerStream is no longer a
@@ -246,16 +246,16 @@ Public Class LoopingAudioFileReader
         ElseIf fileName.EndsWith(".mp3", StringComparison.OrdinalIgnoreCase) Then
             ReaderType = AudioFileReaders.Mp3
             readerStream = New LoopingMp3FileReader(fileName)
-            AddHandler DirectCast(readerStream, LoopingMp3FileReader).DoRead, AddressOf PropogateDoRead
+            AddHandler DirectCast(readerStream, LoopingMp3FileReader).DoRead, AddressOf PropagateDoRead
         ElseIf fileName.EndsWith(".aiff") OrElse fileName.EndsWith(".aif") Then
             ReaderType = AudioFileReaders.Aiff
             readerStream = New LoopingAiffFileReader(fileName)
-            AddHandler DirectCast(readerStream, LoopingAiffFileReader).DoRead, AddressOf PropogateDoRead
+            AddHandler DirectCast(readerStream, LoopingAiffFileReader).DoRead, AddressOf PropagateDoRead
         Else
             ReaderType = AudioFileReaders.MediaFoundation
             ' fall back to media foundation reader, see if that can play it
             readerStream = New LoopingMediaFoundationReader(fileName)
-            AddHandler DirectCast(readerStream, LoopingMediaFoundationReader).DoRead, AddressOf PropogateDoRead
+            AddHandler DirectCast(readerStream, LoopingMediaFoundationReader).DoRead, AddressOf PropagateDoRead
         End If
     End Sub
 
@@ -265,22 +265,22 @@ Public Class LoopingAudioFileReader
     Private Sub CreateReaderStream(ByVal fileStream As Stream)
         If ReaderType = AudioFileReaders.Wave Then
             readerStream = New LoopingWaveFileReader(fileStream)
-            AddHandler DirectCast(readerStream, LoopingWaveFileReader).DoRead, AddressOf PropogateDoRead
+            AddHandler DirectCast(readerStream, LoopingWaveFileReader).DoRead, AddressOf PropagateDoRead
             If readerStream.WaveFormat.Encoding <> WaveFormatEncoding.Pcm AndAlso readerStream.WaveFormat.Encoding <> WaveFormatEncoding.IeeeFloat Then
                 readerStream = WaveFormatConversionStream.CreatePcmStream(readerStream)
                 readerStream = New BlockAlignReductionStream(readerStream)
             End If
         ElseIf ReaderType = AudioFileReaders.Mp3 Then
             readerStream = New LoopingMp3FileReader(fileStream)
-            AddHandler DirectCast(readerStream, LoopingMp3FileReader).DoRead, AddressOf PropogateDoRead
+            AddHandler DirectCast(readerStream, LoopingMp3FileReader).DoRead, AddressOf PropagateDoRead
         ElseIf ReaderType = AudioFileReaders.Aiff Then
             readerStream = New LoopingAiffFileReader(fileStream)
-            AddHandler DirectCast(readerStream, LoopingAiffFileReader).DoRead, AddressOf PropogateDoRead
+            AddHandler DirectCast(readerStream, LoopingAiffFileReader).DoRead, AddressOf PropagateDoRead
         Else
             ReaderType = AudioFileReaders.MediaFoundation
             ' fall back to media foundation reader, see if that can play it
             readerStream = New LoopingMediaFoundationReader(Nothing, fileStream)
-            AddHandler DirectCast(readerStream, LoopingMediaFoundationReader).DoRead, AddressOf PropogateDoRead
+            AddHandler DirectCast(readerStream, LoopingMediaFoundationReader).DoRead, AddressOf PropagateDoRead
         End If
 
 
@@ -388,13 +388,13 @@ Public Class LoopingAudioFileReader
                     ' For a converted WAV the cast throws and is swallowed, leaving the handler
                     ' attached to the inner reader.
                     If ReaderType = AudioFileReaders.Wave Then
-                        RemoveHandler DirectCast(readerStream, LoopingWaveFileReader).DoRead, AddressOf PropogateDoRead
+                        RemoveHandler DirectCast(readerStream, LoopingWaveFileReader).DoRead, AddressOf PropagateDoRead
                     ElseIf ReaderType = AudioFileReaders.Mp3 Then
-                        RemoveHandler DirectCast(readerStream, LoopingMp3FileReader).DoRead, AddressOf PropogateDoRead
+                        RemoveHandler DirectCast(readerStream, LoopingMp3FileReader).DoRead, AddressOf PropagateDoRead
                     ElseIf ReaderType = AudioFileReaders.Aiff Then
-                        RemoveHandler DirectCast(readerStream, LoopingAiffFileReader).DoRead, AddressOf PropogateDoRead
+                        RemoveHandler DirectCast(readerStream, LoopingAiffFileReader).DoRead, AddressOf PropagateDoRead
                     ElseIf ReaderType = AudioFileReaders.MediaFoundation Then
-                        RemoveHandler DirectCast(readerStream, LoopingMediaFoundationReader).DoRead, AddressOf PropogateDoRead
+                        RemoveHandler DirectCast(readerStream, LoopingMediaFoundationReader).DoRead, AddressOf PropagateDoRead
 
                     End If
 

@@ -332,8 +332,7 @@ Public Class LoopingAudioFileReader
     ''' </summary>
     Public Overrides Function Read(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer) As Integer
         Dim waveBuffer As New WaveBuffer(buffer)
-        Dim count2 As Integer = CInt(count / 4)
-        Return Me.Read(waveBuffer.FloatBuffer, CInt(offset / 4), count2) * 4
+        Return Me.Read(waveBuffer.FloatBuffer, CInt(offset / 4), CInt(count / 4)) * 4
     End Function
 
     Public Overloads Function Read(ByVal buffer() As Single, ByVal offset As Integer, ByVal count As Integer) As Integer Implements ISampleProvider.Read

@@ -39,7 +39,7 @@ Public Class LoopingAudioFileReader
     ''' <summary>
     ''' Forwards the inner reader's event. The sender is the inner reader, not this wrapper.
     ''' </summary>
-    Private Sub PropogateDoRead(sender As Object, e As EventArgs)
+    Private Sub PropagateDoRead(sender As Object, e As EventArgs)
 
         RaiseEvent DoRead(sender, e)
 
@@ -160,16 +160,16 @@ Public Class LoopingAudioFileReader
             End If
 
             Dim Stream As New IO.MemoryStream 'Create a memory stream
-            Dim TPLpak As System.IO.Packaging.ZipPackage = My.Application.Show.GetPack ' Get the zip package
+            Dim package As System.IO.Packaging.ZipPackage = My.Application.Show.GetPack ' Get the zip package
             Dim zipPath As Uri = Shows.Archiving.GetAudioUri(fileName) ' get the path to the audio file
             ' If the part is missing or GetPart gives Nothing, fall back to fileName on disk.
-            If TPLpak.PartExists(zipPath) Then
+            If package.PartExists(zipPath) Then
                 ' Check and see if our audio file exists in the zip package, if it does, lets get it copied into
                 ' a memory stream for NAudio or a temp file if the filetype is not supported by NAudio.
-                Dim temp As System.IO.Packaging.ZipPackagePart = DirectCast(TPLpak.GetPart(Shows.Archiving.GetAudioUri(fileName)), System.IO.Packaging.ZipPackagePart)
-                If temp IsNot Nothing Then
+                Dim audioPart As System.IO.Packaging.ZipPackagePart = DirectCast(package.GetPart(Shows.Archiving.GetAudioUri(fileName)), System.IO.Packaging.ZipPackagePart)
+                If audioPart IsNot Nothing Then
                     If ReaderType = AudioFileReaders.Aiff OrElse ReaderType = AudioFileReaders.Wave OrElse ReaderType = AudioFileReaders.Mp3 Then
-                        Using partStream As IO.Stream = temp.GetStream
+                        Using partStream As IO.Stream = audioPart.GetStream
                             partStream.CopyTo(Stream)
                         End Using
                         Stream.Flush()
@@ -181,7 +181,7 @@ Public Class LoopingAudioFileReader
                         Stream.Position = 0
 
                         'For other filetypes Naudio doesn't support
-                        Using partStream As IO.Stream = temp.GetStream
+                        Using partStream As IO.Stream = audioPart.GetStream
                             partStream.CopyTo(Stream)
                         End Using
 
@@ -233,7 +233,7 @@ Public Class LoopingAudioFileReader
         If fileName.EndsWith(".wav", StringComparison.OrdinalIgnoreCase) Then
             ReaderType = AudioFileReaders.Wave
             readerStream = New LoopingWaveFileReader(fileName)
-            AddHandler DirectCast(readerStream, LoopingWaveFileReader).DoRead, AddressOf PropogateDoRead
+            AddHandler DirectCast(readerStream, LoopingWaveFileReader).DoRead, AddressOf PropagateDoRead
 
             ' Encodings other than PCM and float are decoded to PCM. The block-align wrapper lets
             ' reads and seeks fall off block boundaries. After this, readerStream is no longer a
@@ -246,16 +246,16 @@ Public Class LoopingAudioFileReader
         ElseIf fileName.EndsWith(".mp3", StringComparison.OrdinalIgnoreCase) Then
             ReaderType = AudioFileReaders.Mp3
             readerStream = New LoopingMp3FileReader(fileName)
-            AddHandler DirectCast(readerStream, LoopingMp3FileReader).DoRead, AddressOf PropogateDoRead
+            AddHandler DirectCast(readerStream, LoopingMp3FileReader).DoRead, AddressOf PropagateDoRead
         ElseIf fileName.EndsWith(".aiff") OrElse fileName.EndsWith(".aif") Then
             ReaderType = AudioFileReaders.Aiff
             readerStream = New LoopingAiffFileReader(fileName)
-            AddHandler DirectCast(readerStream, LoopingAiffFileReader).DoRead, AddressOf PropogateDoRead
+            AddHandler DirectCast(readerStream, LoopingAiffFileReader).DoRead, AddressOf PropagateDoRead
         Else
             ReaderType = AudioFileReaders.MediaFoundation
             ' fall back to media foundation reader, see if that can play it
             readerStream = New LoopingMediaFoundationReader(fileName)
-            AddHandler DirectCast(readerStream, LoopingMediaFoundationReader).DoRead, AddressOf PropogateDoRead
+            AddHandler DirectCast(readerStream, LoopingMediaFoundationReader).DoRead, AddressOf PropagateDoRead
         End If
     End Sub
 
@@ -265,22 +265,22 @@ Public Class LoopingAudioFileReader
     Private Sub CreateReaderStream(ByVal fileStream As Stream)
         If ReaderType = AudioFileReaders.Wave Then
             readerStream = New LoopingWaveFileReader(fileStream)
-            AddHandler DirectCast(readerStream, LoopingWaveFileReader).DoRead, AddressOf PropogateDoRead
+            AddHandler DirectCast(readerStream, LoopingWaveFileReader).DoRead, AddressOf PropagateDoRead
             If readerStream.WaveFormat.Encoding <> WaveFormatEncoding.Pcm AndAlso readerStream.WaveFormat.Encoding <> WaveFormatEncoding.IeeeFloat Then
                 readerStream = WaveFormatConversionStream.CreatePcmStream(readerStream)
                 readerStream = New BlockAlignReductionStream(readerStream)
             End If
         ElseIf ReaderType = AudioFileReaders.Mp3 Then
             readerStream = New LoopingMp3FileReader(fileStream)
-            AddHandler DirectCast(readerStream, LoopingMp3FileReader).DoRead, AddressOf PropogateDoRead
+            AddHandler DirectCast(readerStream, LoopingMp3FileReader).DoRead, AddressOf PropagateDoRead
         ElseIf ReaderType = AudioFileReaders.Aiff Then
             readerStream = New LoopingAiffFileReader(fileStream)
-            AddHandler DirectCast(readerStream, LoopingAiffFileReader).DoRead, AddressOf PropogateDoRead
+            AddHandler DirectCast(readerStream, LoopingAiffFileReader).DoRead, AddressOf PropagateDoRead
         Else
             ReaderType = AudioFileReaders.MediaFoundation
             ' fall back to media foundation reader, see if that can play it
             readerStream = New LoopingMediaFoundationReader(Nothing, fileStream)
-            AddHandler DirectCast(readerStream, LoopingMediaFoundationReader).DoRead, AddressOf PropogateDoRead
+            AddHandler DirectCast(readerStream, LoopingMediaFoundationReader).DoRead, AddressOf PropagateDoRead
         End If
 
 
@@ -332,8 +332,7 @@ Public Class LoopingAudioFileReader
     ''' </summary>
     Public Overrides Function Read(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer) As Integer
         Dim waveBuffer As New WaveBuffer(buffer)
-        Dim count2 As Integer = CInt(count / 4)
-        Return Me.Read(waveBuffer.FloatBuffer, CInt(offset / 4), count2) * 4
+        Return Me.Read(waveBuffer.FloatBuffer, CInt(offset / 4), CInt(count / 4)) * 4
     End Function
 
     Public Overloads Function Read(ByVal buffer() As Single, ByVal offset As Integer, ByVal count As Integer) As Integer Implements ISampleProvider.Read
@@ -388,13 +387,13 @@ Public Class LoopingAudioFileReader
                     ' For a converted WAV the cast throws and is swallowed, leaving the handler
                     ' attached to the inner reader.
                     If ReaderType = AudioFileReaders.Wave Then
-                        RemoveHandler DirectCast(readerStream, LoopingWaveFileReader).DoRead, AddressOf PropogateDoRead
+                        RemoveHandler DirectCast(readerStream, LoopingWaveFileReader).DoRead, AddressOf PropagateDoRead
                     ElseIf ReaderType = AudioFileReaders.Mp3 Then
-                        RemoveHandler DirectCast(readerStream, LoopingMp3FileReader).DoRead, AddressOf PropogateDoRead
+                        RemoveHandler DirectCast(readerStream, LoopingMp3FileReader).DoRead, AddressOf PropagateDoRead
                     ElseIf ReaderType = AudioFileReaders.Aiff Then
-                        RemoveHandler DirectCast(readerStream, LoopingAiffFileReader).DoRead, AddressOf PropogateDoRead
+                        RemoveHandler DirectCast(readerStream, LoopingAiffFileReader).DoRead, AddressOf PropagateDoRead
                     ElseIf ReaderType = AudioFileReaders.MediaFoundation Then
-                        RemoveHandler DirectCast(readerStream, LoopingMediaFoundationReader).DoRead, AddressOf PropogateDoRead
+                        RemoveHandler DirectCast(readerStream, LoopingMediaFoundationReader).DoRead, AddressOf PropagateDoRead
 
                     End If
 

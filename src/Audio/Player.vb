@@ -453,9 +453,6 @@ Public Class Player
                 'Prepare the playback codec
                 Try
                     'Use the MediaFoundationReader reader for MP3 and WMA support
-                    Dim ReaderSettings As New MediaFoundationReader.MediaFoundationReaderSettings
-                    ReaderSettings.SingleReaderObject = True
-
                     ' If the file cannot be opened, Play ends here and raises PlaybackStopped so
                     ' listeners treat the cue as finished.
                     Reader = New LooperStream(File)

@@ -19,7 +19,7 @@ Public Class AsioPlayer
 #Region " Properties "
 
     ''' <summary>
-    ''' WithEvents is needed so that WasapiOutput_PlaybackStopped receives the output's
+    ''' WithEvents is needed so that AsioOutput_PlaybackStopped receives the output's
     ''' PlaybackStopped event.
     ''' </summary>
     <NonSerialized>
@@ -156,7 +156,7 @@ Public Class AsioPlayer
 
 #Region " Events "
 
-    Private Sub WasapiOutput_PlaybackStopped(sender As Object, e As NAudio.Wave.StoppedEventArgs) Handles AsioOutputProperty.PlaybackStopped
+    Private Sub AsioOutput_PlaybackStopped(sender As Object, e As NAudio.Wave.StoppedEventArgs) Handles AsioOutputProperty.PlaybackStopped
 
         ' Cleared on every stop, so the next playback can loop again after a Stop call set it.
         PreventLoop = False

@@ -255,17 +255,17 @@ Public Class AsioPlayer
                 ' reach the end of the file.
                 WaveController.PadWithZeroes = False
 
-                Dim MFS As New NAudio.Wave.Wave32To16Stream(WaveController)
+                Dim SixteenBitStream As New NAudio.Wave.Wave32To16Stream(WaveController)
                 ' MultiplexingWaveProvider requires all inputs to share sample rate and bit depth,
                 ' so Silence copies them from the 16-bit stream.
-                Silence = New SilenceWaveProvider(MFS.WaveFormat.SampleRate, MFS.WaveFormat.BitsPerSample)
+                Silence = New SilenceWaveProvider(SixteenBitStream.WaveFormat.SampleRate, SixteenBitStream.WaveFormat.BitsPerSample)
                 ' Opens the driver the settings chose, by its index among the installed ASIO drivers.
                 AsioOutput = New NAudio.Wave.AsioOut(NAudio.Wave.AsioOut.GetDriverNames()(My.Settings.AsioDriverIndex))
 
                 ' Input channels 0 and 1 are the stereo cue. Index 2 is the first channel of
                 ' Silence and is used to mute an output.
                 Multiplex = New NAudio.Wave.MultiplexingWaveProvider(New NAudio.Wave.IWaveProvider() _
-                                         {MFS, Silence}, 2)
+                                         {SixteenBitStream, Silence}, 2)
 
                 If ChannelsList IsNot Nothing Then
                     ' Only the entry with ChannelID 0 changes the routing. If the list has no such

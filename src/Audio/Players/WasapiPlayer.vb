@@ -274,15 +274,15 @@ Namespace Audio.Players
 
         Private Sub Reader_DoRead(sender As Object, e As EventArgs) Handles ReaderProperty.DoRead
             'Get time left
-            Dim CurrentTime As TimeSpan = Reader.TotalTime - Reader.CurrentTime
+            Dim RemainingTime As TimeSpan = Reader.TotalTime - Reader.CurrentTime
 
             'Starts fading out if the time is remaining is less than fade
-            If CurrentTime.TotalSeconds <= FadeOutDuration AndAlso Not EnableLoop AndAlso Not IsFadingOut Then
+            If RemainingTime.TotalSeconds <= FadeOutDuration AndAlso Not EnableLoop AndAlso Not IsFadingOut Then
                 FadeOut()
             End If
 
             'Raise timeupdated event
-            RaiseTimeUpdated(CurrentTime.Hours.ToString("D2") & ":" & CurrentTime.Minutes.ToString("D2") & ":" & CurrentTime.Seconds.ToString("D2"))
+            RaiseTimeUpdated(RemainingTime.Hours.ToString("D2") & ":" & RemainingTime.Minutes.ToString("D2") & ":" & RemainingTime.Seconds.ToString("D2"))
         End Sub
 
         Private Sub ProcessVolumeChange(sender As Object, e As EventArgs)
@@ -837,27 +837,27 @@ Namespace Audio.Players
         Private Sub FadeOut()
             If Not IsFadingOut Then
 
-                Dim FadeDuration As Integer = 0
+                Dim SecondsRemaining As Integer = 0
 
                 If WaveController.CurrentTime > WaveController.TotalTime Then
                     ' Mod binds tighter than subtraction, so this is Total - (Current Mod Total).
                     ' Example: total 60 s and current 130 s gives 60 - 10 = 50 s.
-                    FadeDuration = CInt(WaveController.TotalTime.TotalSeconds - WaveController.CurrentTime.TotalSeconds Mod WaveController.TotalTime.TotalSeconds)
+                    SecondsRemaining = CInt(WaveController.TotalTime.TotalSeconds - WaveController.CurrentTime.TotalSeconds Mod WaveController.TotalTime.TotalSeconds)
                 Else
                     ' The Double seconds value is converted to Integer with banker's rounding, so
                     ' 2.5 s becomes 2 and 3.5 s becomes 4.
-                    FadeDuration = (WaveController.TotalTime - WaveController.CurrentTime).TotalSeconds
+                    SecondsRemaining = (WaveController.TotalTime - WaveController.CurrentTime).TotalSeconds
                 End If
 
                 ' The step uses the shorter of the configured fade and the time left, so the
                 ' volume reaches zero by the end of the file. Example: volume 0.4, FadeOutDuration
                 ' 3, 2 s left gives 0.4 / 2 / 10 = 0.02 per tick, which is 20 ticks.
-                If FadeOutDuration < FadeDuration Then
+                If FadeOutDuration < SecondsRemaining Then
                     ' The step is taken from the current level, so a fade-out that starts
                     ' mid-fade-in still ends at zero in the chosen time.
                     FadeOutStep = WaveController.Volume / FadeOutDuration / 10
                 Else
-                    FadeOutStep = WaveController.Volume / FadeDuration / 10
+                    FadeOutStep = WaveController.Volume / SecondsRemaining / 10
                 End If
 
 

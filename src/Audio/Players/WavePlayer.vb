@@ -215,17 +215,17 @@ Namespace Audio.Players
         End Sub
 
         Private Sub Reader_DoRead(sender As Object, e As EventArgs) Handles ReaderProperty.DoRead
-            Dim TimeUpdatedTime As TimeSpan = Reader.TotalTime - Reader.CurrentTime
+            Dim RemainingTime As TimeSpan = Reader.TotalTime - Reader.CurrentTime
             ' This runs once per buffer read by the device, not on a fixed clock. A non-looping
             ' cue starts its own fade-out when the remaining time drops to FadeOutDuration.
             ' IsFadingOut keeps later reads from restarting it.
-            If TimeUpdatedTime.TotalSeconds <= FadeOutDuration AndAlso EnableLoop = False AndAlso IsFadingOut = False Then
+            If RemainingTime.TotalSeconds <= FadeOutDuration AndAlso EnableLoop = False AndAlso IsFadingOut = False Then
                 'Begin Fade
                 FadeOut()
             End If
             ' Reports the time remaining, not the time elapsed. TimeSpan.Hours wraps at 24, so any
             ' whole days are dropped from the text.
-            RaiseTimeUpdated(TimeUpdatedTime.Hours.ToString("D2") & ":" & TimeUpdatedTime.Minutes.ToString("D2") & ":" & TimeUpdatedTime.Seconds.ToString("D2"))
+            RaiseTimeUpdated(RemainingTime.Hours.ToString("D2") & ":" & RemainingTime.Minutes.ToString("D2") & ":" & RemainingTime.Seconds.ToString("D2"))
         End Sub
 
         Private Sub ProcessVolumeChange(sender As Object, e As EventArgs)

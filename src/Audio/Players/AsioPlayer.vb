@@ -19,7 +19,7 @@ Public Class AsioPlayer
 #Region " Properties "
 
     ''' <summary>
-    ''' WithEvents is needed so that WasapiOutput_PlaybackStopped receives the output's
+    ''' WithEvents is needed so that AsioOutput_PlaybackStopped receives the output's
     ''' PlaybackStopped event.
     ''' </summary>
     <NonSerialized>
@@ -156,7 +156,7 @@ Public Class AsioPlayer
 
 #Region " Events "
 
-    Private Sub WasapiOutput_PlaybackStopped(sender As Object, e As NAudio.Wave.StoppedEventArgs) Handles AsioOutputProperty.PlaybackStopped
+    Private Sub AsioOutput_PlaybackStopped(sender As Object, e As NAudio.Wave.StoppedEventArgs) Handles AsioOutputProperty.PlaybackStopped
 
         ' Cleared on every stop, so the next playback can loop again after a Stop call set it.
         PreventLoop = False
@@ -255,17 +255,17 @@ Public Class AsioPlayer
                 ' reach the end of the file.
                 WaveController.PadWithZeroes = False
 
-                Dim MFS As New NAudio.Wave.Wave32To16Stream(WaveController)
+                Dim SixteenBitStream As New NAudio.Wave.Wave32To16Stream(WaveController)
                 ' MultiplexingWaveProvider requires all inputs to share sample rate and bit depth,
                 ' so Silence copies them from the 16-bit stream.
-                Silence = New SilenceWaveProvider(MFS.WaveFormat.SampleRate, MFS.WaveFormat.BitsPerSample)
+                Silence = New SilenceWaveProvider(SixteenBitStream.WaveFormat.SampleRate, SixteenBitStream.WaveFormat.BitsPerSample)
                 ' Opens the driver the settings chose, by its index among the installed ASIO drivers.
                 AsioOutput = New NAudio.Wave.AsioOut(NAudio.Wave.AsioOut.GetDriverNames()(My.Settings.AsioDriverIndex))
 
                 ' Input channels 0 and 1 are the stereo cue. Index 2 is the first channel of
                 ' Silence and is used to mute an output.
                 Multiplex = New NAudio.Wave.MultiplexingWaveProvider(New NAudio.Wave.IWaveProvider() _
-                                         {MFS, Silence}, 2)
+                                         {SixteenBitStream, Silence}, 2)
 
                 If ChannelsList IsNot Nothing Then
                     ' Only the entry with ChannelID 0 changes the routing. If the list has no such

@@ -60,10 +60,10 @@ Partial Public Class DesignWindow
             ' current state, so setting True while it already runs stops it.
             If IsServerRunning Then
 
-                RemoteServer.StopServr()
+                RemoteServer.StopServer()
                 IsServerRunningProperty = False
             Else
-                RemoteServer.StartServr()
+                RemoteServer.StartServer()
                 IsServerRunningProperty = True
             End If
             RaisePropertyChanged("IsServerRunning")

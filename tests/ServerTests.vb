@@ -43,13 +43,13 @@ Public Class RemoteServerTests
         Dim commands As New BlockingCollection(Of String)
         AddHandler server.SendCommand, Sub(command, optionValue) commands.Add(command & "|" & optionValue)
         Dim port As Integer = FreePort()
-        server.StartServr(port)
+        server.StartServer(port)
         Try
             Send(port, "BumpCueStatus 12" & vbCrLf & "Go" & vbLf)
             Assert.Equal("BumpCueStatus|12", NextCommand(commands))
             Assert.Equal("Go|", NextCommand(commands))
         Finally
-            server.StopServr()
+            server.StopServer()
         End Try
     End Sub
 
@@ -59,20 +59,20 @@ Public Class RemoteServerTests
         Dim commands As New BlockingCollection(Of String)
         AddHandler server.SendCommand, Sub(command, optionValue) commands.Add(command)
         Dim port As Integer = FreePort()
-        server.StartServr(port)
+        server.StartServer(port)
         Try
             Send(port, "StopAllCues" & vbLf)
             Assert.Equal("StopAllCues", NextCommand(commands))
             ' The first client has gone; a second one is still served.
             Send(port, "ClearCues" & vbLf)
             Assert.Equal("ClearCues", NextCommand(commands))
-            server.StopServr()
+            server.StopServer()
             Assert.Throws(Of SocketException)(Sub() Send(port, "Go" & vbLf))
-            server.StartServr(port)
+            server.StartServer(port)
             Send(port, "Go" & vbLf)
             Assert.Equal("Go", NextCommand(commands))
         Finally
-            server.StopServr()
+            server.StopServer()
         End Try
     End Sub
 

@@ -27,14 +27,14 @@ Namespace Server
         ''' <summary>
         ''' Listens on the port in the settings.
         ''' </summary>
-        Public Sub StartServr()
-            StartServr(My.Settings.PortNumber)
+        Public Sub StartServer()
+            StartServer(My.Settings.PortNumber)
         End Sub
 
         ''' <summary>
         ''' Listens on every interface at the given port. Does nothing when already listening.
         ''' </summary>
-        Public Sub StartServr(port As Integer)
+        Public Sub StartServer(port As Integer)
             If Listener IsNot Nothing Then Return
             Dim newListener As New TcpListener(IPAddress.Any, port)
             newListener.Start()
@@ -45,7 +45,7 @@ Namespace Server
         ''' <summary>
         ''' Stops listening and closes every client. Does nothing when not listening.
         ''' </summary>
-        Public Sub StopServr()
+        Public Sub StopServer()
             SyncLock Clients
                 If Listener Is Nothing Then Return
                 Listener.Stop()
@@ -63,7 +63,7 @@ Namespace Server
                 Do
                     Dim client = Await owner.AcceptTcpClientAsync().ConfigureAwait(False)
                     SyncLock Clients
-                        ' A client accepted while StopServr ran is closed at once.
+                        ' A client accepted while StopServer ran is closed at once.
                         If Listener IsNot owner Then
                             client.Close()
                             Return
@@ -89,7 +89,7 @@ Namespace Server
                     Loop
                 End Using
             Catch ex As Exception
-                ' The client dropped the connection or StopServr closed it.
+                ' The client dropped the connection or StopServer closed it.
             Finally
                 SyncLock Clients
                     Clients.Remove(client)

@@ -185,10 +185,10 @@ Public Class DesignWindow : Inherits Window : Implements INotifyPropertyChanged
             ' Any assignment toggles the server. It is stopped if running and started otherwise,
             ' and the assigned value is not read.
             If Me.IsServerRunning = True Then
-                Me.RemoteServer.StopServr()
+                Me.RemoteServer.StopServer()
                 IsServerRunningProperty = False
             Else
-                Me.RemoteServer.StartServr()
+                Me.RemoteServer.StartServer()
                 IsServerRunningProperty = True
             End If
             RaisePropertyChanged("IsServerRunning")

@@ -1,5 +1,0 @@
-Namespace Controls
-Partial Public Class WaveFormControl
-
-End Class
-End Namespace

@@ -1,2 +1,0 @@
-Namespace Controls
-End Namespace

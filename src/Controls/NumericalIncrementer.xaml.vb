@@ -46,10 +46,10 @@ Partial Public Class NumericalIncrementer
 #Region "Properties"
     Public Property ConverterValueInformation As ValueInformation
         Get
-            Dim novo As New ValueInformation
-            novo.Value = Me.Value
-            novo.MaxDecimals = Me.MaxDecimals
-            Return novo
+            Dim information As New ValueInformation
+            information.Value = Me.Value
+            information.MaxDecimals = Me.MaxDecimals
+            Return information
         End Get
         Set(value As ValueInformation)
             If Not value Is Nothing Then

@@ -3,7 +3,6 @@ Imports Q2Q.Audio.Players
 Imports Q2Q.Cues
 Imports System.Windows.Threading
 Imports NAudio.Wave
-Imports Q2Q.Cues.Enums
 Imports Q2Q.Collections
 Imports System.ComponentModel
 Imports System.Windows
@@ -106,7 +105,7 @@ Partial Public Class CueList
         End Set
     End Property
     Public Shared ReadOnly ParentCueNumberProperty As DependencyProperty = DependencyProperty.Register("ParentCueNumber", GetType(Double), _
-                            GetType(CueList), New PropertyMetadata(Double.Parse("0")))
+                            GetType(CueList), New PropertyMetadata(0.0))
 
     ''' <summary>
     ''' Enable editing of the control.
@@ -219,9 +218,9 @@ Partial Public Class CueList
         For Each Cue As CueBase In Me.Cues.SelectedItems
             ItemsToDelete.Add(Cue.Number)
         Next
-        For Each Index In ItemsToDelete
+        For Each CueNumber In ItemsToDelete
             ' Remove takes a cue number, not a position.
-            CueListing.Remove(Index)
+            CueListing.Remove(CueNumber)
         Next
         e.Handled = True
     End Sub

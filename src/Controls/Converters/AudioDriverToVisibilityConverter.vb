@@ -10,20 +10,20 @@ Namespace Controls.Converters
         ''' Wave or WASAPI.
         ''' </summary>
         Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As Globalization.CultureInfo) As Object Implements IValueConverter.Convert
-            Dim a As System.Windows.Controls.ComboBoxItem = value
-            If a.Content = "Wave Player" Then
+            Dim item As System.Windows.Controls.ComboBoxItem = value
+            If item.Content = "Wave Player" Then
                 If CInt(parameter) = 0 OrElse CInt(parameter) = 3 Then
                     Return Windows.Visibility.Visible
                 Else
                     Return Windows.Visibility.Collapsed
                 End If
-            ElseIf a.Content = "WASAPI Player" Then
+            ElseIf item.Content = "WASAPI Player" Then
                 If CInt(parameter) = 1 OrElse CInt(parameter) = 3 Then
                     Return Windows.Visibility.Visible
                 Else
                     Return Windows.Visibility.Collapsed
                 End If
-            ElseIf a.Content = "ASIO Player" Then
+            ElseIf item.Content = "ASIO Player" Then
                 If CInt(parameter) = 2 Then
                     Return Windows.Visibility.Visible
                 Else
@@ -61,8 +61,7 @@ Namespace Controls.Converters
         ''' Only the number is returned. Non-numeric text makes CDbl throw.
         ''' </summary>
         Public Function ConvertBack(value As Object, targetTypes() As Type, parameter As Object, culture As Globalization.CultureInfo) As Object() Implements System.Windows.Data.IMultiValueConverter.ConvertBack
-            Dim a() As Object = {CDbl(value)}
-            Return a
+            Return New Object() {CDbl(value)}
         End Function
     End Class
 

@@ -463,9 +463,9 @@ Public Class DesignWindow : Inherits Window : Implements INotifyPropertyChanged
     End Sub
     Public Sub ExecuteCreateArchive(ByVal sender As Object, ByVal e As ExecutedRoutedEventArgs)
         Try
-            Dim cad As New UI.Windows.ArchiveWindow
-            cad.Owner = Me
-            cad.ShowDialog()
+            Dim archiveDialog As New UI.Windows.ArchiveWindow
+            archiveDialog.Owner = Me
+            archiveDialog.ShowDialog()
         Catch ex As Exception
             My.Application.Show.Console.SendMessage("Error Encountered. Use VerboseDebugging to view more detail.", ex)
         End Try
@@ -619,8 +619,7 @@ Public Class DesignWindow : Inherits Window : Implements INotifyPropertyChanged
                 If Me.Left < 0 AndAlso Me.Top < 0 Then
                     Exit Sub 'Value is invalid
                 End If
-                Dim pos As New Point(Me.Left, Me.Top)
-                My.Settings.DesignWindowPosition = pos
+                My.Settings.DesignWindowPosition = New Point(Me.Left, Me.Top)
                 My.Settings.Save()
             End If
         Catch

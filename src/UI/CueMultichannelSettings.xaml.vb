@@ -56,9 +56,8 @@ Public Class CueMultiChannelSettings
         InitializeComponent()
 
         ' Data
-        Dim Audio As New Cues.Audio
         ' A new cue gets a fresh Audio cue, while IsAudioCue stays False.
-        CueProperty = Audio
+        CueProperty = New Cues.Audio
         RaisePropertyChanged("Cue")
 
     End Sub

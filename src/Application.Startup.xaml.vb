@@ -13,8 +13,7 @@ Partial Class Application
             My.Application.Resources.MergedDictionaries.RemoveAt(2)
         End If
 
-        Dim startContainer As New Shows.ShowContainer
-        My.Application.Resources.Add("ShowFile", startContainer)
+        My.Application.Resources.Add("ShowFile", New Shows.ShowContainer)
         My.Application.Show.Console.SendMessage("Application Started", Nothing, True)
 
         If e.Args.Length > 0 Then

@@ -345,7 +345,7 @@ Public Class TimeSpanIncrementer
     ''' The typed text is committed only once it fills MaxLength with digits. A single digit such
     ''' as "5" waits for a second one.
     ''' </summary>
-    Private Sub Hours_KeyDown(sender As Object, e As Input.KeyEventArgs) Handles Hours.KeyUp
+    Private Sub Hours_KeyUp(sender As Object, e As Input.KeyEventArgs) Handles Hours.KeyUp
         If Hours.Text Like "##" Then
             ' VB converts the text to Integer implicitly, e.g. "07" gives 7.
             TimeHours = Hours.Text
@@ -353,7 +353,7 @@ Public Class TimeSpanIncrementer
         End If
     End Sub
 
-    Private Sub Minutes_KeyDown(sender As Object, e As Input.KeyEventArgs) Handles Minutes.KeyUp
+    Private Sub Minutes_KeyUp(sender As Object, e As Input.KeyEventArgs) Handles Minutes.KeyUp
         If Minutes.Text Like "##" Then
             ' "75" carries into the hours through the TimeMinutes setter, giving 01:15.
             TimeMinutes = Minutes.Text
@@ -361,14 +361,14 @@ Public Class TimeSpanIncrementer
         End If
     End Sub
 
-    Private Sub Seconds_KeyDown(sender As Object, e As Input.KeyEventArgs) Handles Seconds.KeyUp
+    Private Sub Seconds_KeyUp(sender As Object, e As Input.KeyEventArgs) Handles Seconds.KeyUp
         If Seconds.Text Like "##" Then
             TimeSeconds = Seconds.Text
             Value = New TimeSpan(0, TimeHours, TimeMinutes, TimeSeconds, TimeTenths)
         End If
     End Sub
 
-    Private Sub Tenths_KeyDown(sender As Object, e As Input.KeyEventArgs) Handles Tenths.KeyUp
+    Private Sub Tenths_KeyUp(sender As Object, e As Input.KeyEventArgs) Handles Tenths.KeyUp
         If Tenths.Text Like "###" Then
             ' Three digits are needed here, e.g. "050" for 50 milliseconds.
             TimeTenths = Tenths.Text

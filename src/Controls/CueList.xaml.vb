@@ -42,9 +42,8 @@ Partial Public Class CueList
 
     End Sub
 
-    Private Sub CueList_PreviewMouseUp(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles Me.MouseUp
-        ' Clicking the bare ScrollViewer, rather than an item, clears the selection. Despite its
-        ' name, this handles MouseUp.
+    Private Sub CueList_MouseUp(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles Me.MouseUp
+        ' Clicking the bare ScrollViewer, rather than an item, clears the selection.
         If e.OriginalSource.GetType Is GetType(ScrollViewer) Then
             Me.Cues.SelectedIndex = -1
         End If

@@ -3,7 +3,6 @@ Imports Q2Q.Audio.Players
 Imports Q2Q.Cues
 Imports System.Windows.Threading
 Imports NAudio.Wave
-Imports Q2Q.Cues.Enums
 Imports Q2Q.Collections
 Imports System.ComponentModel
 Imports System.Windows
@@ -43,9 +42,8 @@ Partial Public Class CueList
 
     End Sub
 
-    Private Sub CueList_PreviewMouseUp(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles Me.MouseUp
-        ' Clicking the bare ScrollViewer, rather than an item, clears the selection. Despite its
-        ' name, this handles MouseUp.
+    Private Sub CueList_MouseUp(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles Me.MouseUp
+        ' Clicking the bare ScrollViewer, rather than an item, clears the selection.
         If e.OriginalSource.GetType Is GetType(ScrollViewer) Then
             Me.Cues.SelectedIndex = -1
         End If
@@ -106,7 +104,7 @@ Partial Public Class CueList
         End Set
     End Property
     Public Shared ReadOnly ParentCueNumberProperty As DependencyProperty = DependencyProperty.Register("ParentCueNumber", GetType(Double), _
-                            GetType(CueList), New PropertyMetadata(Double.Parse("0")))
+                            GetType(CueList), New PropertyMetadata(0.0))
 
     ''' <summary>
     ''' Enable editing of the control.
@@ -219,9 +217,9 @@ Partial Public Class CueList
         For Each Cue As CueBase In Me.Cues.SelectedItems
             ItemsToDelete.Add(Cue.Number)
         Next
-        For Each Index In ItemsToDelete
+        For Each CueNumber In ItemsToDelete
             ' Remove takes a cue number, not a position.
-            CueListing.Remove(Index)
+            CueListing.Remove(CueNumber)
         Next
         e.Handled = True
     End Sub
